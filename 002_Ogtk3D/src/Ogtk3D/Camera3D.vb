@@ -247,7 +247,7 @@ Public Class Camera3D
         ' The offset is built in view space, and the inverse of the view rotation carries it into
         ' world space.
         rotation = Matrix4.CreateFromQuaternion(Matrix4.LookAt(pCameraPos, pCameraPos + pCameraForward, pCameraUp).ExtractRotation(True))
-        pCameraPos += Vector3.Transform(translation, rotation.Inverted)
+        pCameraPos += Vector3.TransformPosition(translation, rotation.Inverted)
     End Sub
     Public Sub OrbitXY(ByVal x As Single, ByVal y As Single, ByVal useCenter As Boolean)
         Dim Target As Vector3
@@ -272,9 +272,9 @@ Public Class Camera3D
         Dim rotation As Quaternion = Quaternion.FromAxisAngle(pCameraUp, DegToRad(tx))
         Dim rotationVert As Quaternion = Quaternion.FromAxisAngle(pCameraRight, DegToRad(ty))
         Dim rotation_matrix As Matrix4 = Matrix4.CreateFromQuaternion(rotation * rotationVert)
-        pCameraForward = Vector3.Transform(pCameraForward, rotation_matrix)
-        pCameraUp = Vector3.Transform(pCameraUp, rotation_matrix)
-        cameraDir = Vector3.Transform(cameraDir, rotation_matrix)
+        pCameraForward = Vector3.TransformPosition(pCameraForward, rotation_matrix)
+        pCameraUp = Vector3.TransformPosition(pCameraUp, rotation_matrix)
+        cameraDir = Vector3.TransformPosition(cameraDir, rotation_matrix)
         pCameraForward.Normalize()
         pCameraUp.Normalize()
         pCameraPos = orbitTarget + cameraDir

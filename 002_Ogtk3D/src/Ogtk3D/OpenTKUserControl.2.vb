@@ -37,7 +37,7 @@ Partial Public Class OpenTKUserControl
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Public Event KeyPressPost As EventHandler(Of KeyPressEventArgs)
+    Public Event KeyPressPost As EventHandler(Of System.Windows.Forms.KeyPressEventArgs)
 
     ''' <summary>
     ''' Allows to update the Camera directly using Mouse movement

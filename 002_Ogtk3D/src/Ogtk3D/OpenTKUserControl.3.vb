@@ -15,8 +15,6 @@ Namespace Ogtk3D
 Partial Public Class OpenTKUserControl
     Inherits System.Windows.Forms.UserControl
 
-    Private _loadedHandler As EventHandler(Of EventArgs)
-
 
 #Region "graphic display properties"
 
@@ -500,10 +498,7 @@ Partial Public Class OpenTKUserControl
             End If
 
             ' Raise event
-            Dim handler As EventHandler(Of EventArgs) = _loadedHandler
-            If handler IsNot Nothing Then
-                handler.Invoke(sender, e)
-            End If
+            RaiseEvent Ready(sender, e)
 
         End If
 

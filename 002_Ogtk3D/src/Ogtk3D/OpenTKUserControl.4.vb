@@ -295,10 +295,10 @@ Partial Public Class OpenTKUserControl
     ''' </summary>
     Private Sub LoadShaderSources()
 
-        _baseVertexSource = Bootstrap.LocalizedStrings.PrimaryText
-        _baseFragmentSource = Bootstrap.LocalizedStrings.SecondaryText
-        _customVertexShader = Bootstrap.LocalizedStrings.TertiaryText
-        _customFragmentShader = Bootstrap.LocalizedStrings.QuaternaryText
+        _baseVertexSource = Shaders.PassThroughVertShaders
+        _baseFragmentSource = Shaders.PassThroughFragShader
+        _customVertexShader = Shaders.PerPixelVertShaders
+        _customFragmentShader = Shaders.PerPixelFragShader
 
         If _isLogEnabled Then
             AppLog.WriteLog(Bootstrap.EmbeddedStrings.ReadString(5550))

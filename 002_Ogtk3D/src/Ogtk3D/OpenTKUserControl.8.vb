@@ -65,14 +65,12 @@ Partial Public Class OpenTKUserControl
 
         ' Push matrix
         GL.MatrixMode(MatrixMode.Projection)
-        ' Both matrix stacks are reset to identity for the shader draws. The pops below restore
-        ' the camera matrices that RenderPointsOverlay and DrawAxes rely on.
+        ' Both matrix stacks keep the camera for the shader draws, which read it from the
+        ' fixed-function matrices. The pops below restore them for RenderPointsOverlay and DrawAxes.
         GL.PushMatrix()
-        GL.LoadIdentity()
 
         GL.MatrixMode(MatrixMode.Modelview)
         GL.PushMatrix()
-        GL.LoadIdentity()
 
         ' Setting Buffers
         GL.BindBuffer(BufferTarget.ArrayBuffer, _vboHandle)
@@ -205,8 +203,7 @@ Partial Public Class OpenTKUserControl
             ' Rendering is re-enabled before the refreshed handlers run, so a handler can request
             ' another frame.
             _isRenderEnabled = True
-            Dim handler As EventHandler(Of System.EventArgs) = _refreshedHandlers
-            If handler IsNot Nothing Then handler.Invoke(sender, e)
+            RaiseEvent Refreshed(sender, e)
         Else
             sw.Stop()
             _elapsedSeconds = sw.Elapsed.TotalMilliseconds
@@ -284,8 +281,7 @@ Partial Public Class OpenTKUserControl
             sw.Stop()
             _elapsedSeconds = sw.Elapsed.TotalMilliseconds
             _isRenderEnabled = True
-            Dim handler As EventHandler(Of System.EventArgs) = _refreshedHandlers
-            If handler IsNot Nothing Then handler.Invoke(sender, e)
+            RaiseEvent Refreshed(sender, e)
         Else
             sw.Stop()
             _elapsedSeconds = sw.Elapsed.TotalMilliseconds
@@ -373,8 +369,7 @@ Partial Public Class OpenTKUserControl
         _isWireframe = True
         _isShaded = True
         _lastMousePosition = New Point(e.X, e.Y)
-        Dim handler As EventHandler(Of System.Windows.Forms.MouseEventArgs) = _mouseDownPostHandlers
-        If handler IsNot Nothing Then handler.Invoke(sender, e)
+        RaiseEvent MouseDownPost(sender, e)
     End Sub
 
     Private Sub HandleViewMouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs)
@@ -390,8 +385,7 @@ Partial Public Class OpenTKUserControl
                 Dim args As New SelectionEventArgs()
                 args.Intersection = _currentIntersect
                 args.Selections = _selection
-                Dim clickHandler As EventHandler(Of System.EventArgs) = _itemClickedHandlers
-                If clickHandler IsNot Nothing Then clickHandler.Invoke(Me, args)
+                RaiseEvent ItemClicked(Me, args)
                 Me.Invalidate()
             ElseIf e.Button = MouseButtons.Middle AndAlso _isShaded Then
                 ' Face hit testing and display are forced on just for this pick and then restored.
@@ -410,8 +404,7 @@ Partial Public Class OpenTKUserControl
             End If
 
         End If
-        Dim handler As EventHandler(Of System.Windows.Forms.MouseEventArgs) = _mouseUpPostHandlers
-        If handler IsNot Nothing Then handler.Invoke(sender, e)
+        RaiseEvent MouseUpPost(sender, e)
     End Sub
 
     Private Sub HandleViewMouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs)
@@ -441,20 +434,17 @@ Partial Public Class OpenTKUserControl
                 If _glReady Then OpenGlView.Invalidate()
             End If
         End If
-        Dim handler As EventHandler(Of System.Windows.Forms.MouseEventArgs) = _mouseMovePostHandlers
-        If handler IsNot Nothing Then handler.Invoke(sender, e)
+        RaiseEvent MouseMovePost(sender, e)
     End Sub
 
     Private Sub HandleViewDragEnd(sender As Object, e As System.EventArgs)
         _isWireframe = False
-        Dim handler As EventHandler(Of System.EventArgs) = _mouseLeavePostHandlers
-        If handler IsNot Nothing Then handler.Invoke(sender, e)
+        RaiseEvent MouseLeavePost(sender, e)
     End Sub
 
     Private Sub HandleViewDragCancel(sender As Object, e As System.EventArgs)
         _isWireframe = False
-        Dim handler As EventHandler(Of System.EventArgs) = _mouseEnterPostHandlers
-        If handler IsNot Nothing Then handler.Invoke(sender, e)
+        RaiseEvent MouseEnterPost(sender, e)
     End Sub
 
     Private Sub HandleViewMouseWheel(sender As Object, e As System.Windows.Forms.MouseEventArgs)
@@ -466,15 +456,13 @@ Partial Public Class OpenTKUserControl
             Me.Invalidate()
         End If
 
-        Dim handler As EventHandler(Of System.Windows.Forms.MouseEventArgs) = _mouseWheelPostHandlers
-        If handler IsNot Nothing Then handler.Invoke(sender, e)
+        RaiseEvent MouseWheelPost(sender, e)
     End Sub
 
     Private Sub HandleViewDoubleClick(sender As Object, e As System.Windows.Forms.MouseEventArgs)
         ' The view resets only while the mouse is flagged as down.
         If _isMouseDown Then Me.ResetViews()
-        Dim handler As EventHandler(Of System.Windows.Forms.MouseEventArgs) = _mouseDoubleClickPostHandlers
-        If handler IsNot Nothing Then handler.Invoke(sender, e)
+        RaiseEvent MouseDoubleClickPost(sender, e)
     End Sub
 #End Region
 

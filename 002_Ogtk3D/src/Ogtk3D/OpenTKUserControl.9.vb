@@ -21,10 +21,6 @@ Namespace Ogtk3D
 
 #Region "Fields (Selection)"
 
-        Private _keyDownHandler As EventHandler(Of KeyEventArgs)
-        Private _keyUpHandler As EventHandler(Of KeyEventArgs)
-        Private _keyPressHandler As EventHandler(Of KeyPressEventArgs)
-
 #End Region
 
 #Region "Fields (render state machine)"
@@ -37,28 +33,17 @@ Namespace Ogtk3D
             ' Marked handled even when no handler is attached, so the control itself never
             ' processes the key.
             e.Handled = True
-            ' Copied to a local before the null check so the invocation uses the same delegate
-            ' that was tested.
-            Dim handler As EventHandler(Of KeyEventArgs) = _keyUpHandler
-            If handler IsNot Nothing Then
-                handler.Invoke(sender, e)
-            End If
+            RaiseEvent KeyUpPost(sender, e)
         End Sub
 
         Private Sub RaiseKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
             e.Handled = True
-            Dim handler As EventHandler(Of KeyEventArgs) = _keyDownHandler
-            If handler IsNot Nothing Then
-                handler.Invoke(sender, e)
-            End If
+            RaiseEvent KeyDownPost(sender, e)
         End Sub
 
-        Private Sub RaiseKeyPress(ByVal sender As Object, ByVal e As KeyPressEventArgs)
+        Private Sub RaiseKeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
             e.Handled = True
-            Dim handler As EventHandler(Of KeyPressEventArgs) = _keyPressHandler
-            If handler IsNot Nothing Then
-                handler.Invoke(sender, e)
-            End If
+            RaiseEvent KeyPressPost(sender, e)
         End Sub
 
 #End Region

@@ -6,31 +6,26 @@ Namespace Ogtk3D
         ''' </summary>
         Public Shared ReadOnly Property PassThroughVertShaders As String
             Get
-                Return "#version 110
+                Return "#version 120
 
-//layout(location = 0)in vec3 in_position;
-//layout(location = 2)in lowp vec4 in_color;
-in vec3 in_position;
-in vec4 in_color;
+// The camera comes from the fixed-function matrices that the control loads every frame.
+attribute vec3 vVertex;
+attribute vec4 vColor;
 
-uniform mat4 projection_matrix;
-uniform mat4 modelview_matrix;
-
-out vec3 Color;
+varying vec3 Color;
 
 void main()
 {
-   gl_Position = (projection_matrix*modelview_matrix) * vec4(in_position,1.0);
-   Color = in_color.rgb;
+   gl_Position = gl_ModelViewProjectionMatrix * vec4(vVertex, 1.0);
+   Color = vColor.rgb;
 }"
             End Get
         End Property
         Public Shared ReadOnly Property PassThroughFragShader As String
             Get
-                Return "#version 110
+                Return "#version 120
 
-in vec3 Color;
-out vec4 FragColor;
+varying vec3 Color;
 
 void main()
 {
@@ -44,57 +39,39 @@ void main()
         ''' </summary>
         Public Shared ReadOnly Property PerPixelVertShaders As String
             Get
-                Return "#version 330
+                Return "#version 120
 
-precision highp float;
-precision highp vec4;
-precision highp vec3;
-// precision mediump float;
+attribute vec3 vVertex;
+attribute vec3 vNormal;
+attribute vec4 vColor;
 
-layout(location = 0)in vec3 in_position;
-layout(location = 1)in vec3 in_normal;
-layout(location = 2)in lowp vec4 in_color;
-
-uniform mat4 projection_matrix;
-uniform mat4 modelview_matrix;
-
-// out vec3 EyespaceNormal;
-out vec3 EyespaceNormal;
-// out vec3 Diffuse;
-out vec4 Diffuse;
+varying vec3 EyespaceNormal;
+varying vec4 Diffuse;
 
 void main()
 {
-   EyespaceNormal = (normalize(modelview_matrix * vec4(in_normal,0.0))).xyz;
-   gl_Position = (projection_matrix*modelview_matrix) * vec4(in_position,1.0);
-   Diffuse = in_color.rgba;
+   EyespaceNormal = normalize(gl_NormalMatrix * vNormal);
+   gl_Position = gl_ModelViewProjectionMatrix * vec4(vVertex, 1.0);
+   Diffuse = vColor;
 }"
             End Get
         End Property
         Public Shared ReadOnly Property PerPixelFragShader As String
             Get
-                Return "#version 330
+                Return "#version 120
 
-// precision highp float;
-// precision highp vec4;
-// precision highp vec3;
-// precision mediump float;
-// precision lowp float;
+varying vec3 EyespaceNormal;
+varying vec4 Diffuse;
 
-in vec3 EyespaceNormal;
-// in vec3 Diffuse;
-in vec4 Diffuse;
-out vec4 FragColor;
-
-uniform vec3 LightPosition;
-uniform vec3 AmbientMaterial;
-uniform vec3 SpecularMaterial;
-uniform float Shininess;
+// The control's uniform names are hidden, so these start at the control's own defaults.
+uniform vec3 LightPosition = vec3(0.2357, 0.2357, 0.9428);
+uniform vec3 AmbientMaterial = vec3(0.2, 0.2, 0.2);
+uniform vec3 SpecularMaterial = vec3(0.4, 0.4, 0.4);
+uniform float Shininess = 10.0;
 
 void main()
 {
-   vec3 N = EyespaceNormal;
-   // vec3 L = normalize(LightPosition);
+   vec3 N = normalize(EyespaceNormal);
    vec3 L = LightPosition;
    vec3 E = vec3(0, 0, 1.0);
    vec3 H = normalize(L + E);

@@ -524,17 +524,9 @@ Public Structure Vertex
         End Set
     End Property
 
-    ''' <summary>
-    ''' ValueType.Equals compares every field, so two vertices at the same place with the same
-    ''' display colour still differ when their index colours or normals differ. Positions and
-    ''' normals are compared as exact floats, with no tolerance.
-    ''' </summary>
-    Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Return MyBase.Equals(obj)
-    End Function
-    Public Overrides Function GetHashCode() As Integer
-        Return MyBase.GetHashCode()
-    End Function
+    ' Equals and GetHashCode are ValueType's: Equals compares every field, so two vertices at the
+    ' same place with the same display colour still differ when their index colours or normals
+    ' differ. Positions and normals are compared as exact floats, with no tolerance.
 
     ''' <summary>
     ''' Both operators go through Equals, so they follow the same field-by-field rule.

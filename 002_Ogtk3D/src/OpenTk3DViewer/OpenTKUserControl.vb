@@ -1,7 +1,7 @@
 Imports OpenTK
 Imports OpenTK.Graphics.OpenGL
 
-Namespace OpenTk3DViewer
+Namespace Ogtk3D
 Partial Public Class OpenTKUserControl
     Inherits UserControl
 
