@@ -9,10 +9,6 @@ Imports Ogtk3D
 
 Namespace BraveRia
  Partial Public Class PolyFileWriter
-    Private _textEncoding As Encoding
-    Private _bodyData As List(Of IBFData)
-    Private _bodyProperties() As Dictionary(Of String, String)
-    Private _keyBytes() As Byte
 
     ''' <summary>
     ''' Replaces _obj with a body built from the one that the integer "inst" property names, then

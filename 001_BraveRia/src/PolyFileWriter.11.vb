@@ -47,8 +47,6 @@ Partial Public Class PolyFileWriter
         Next
         theStream.Position = f
     End Sub
-    Private _cachedStream As IO.MemoryStream
-    Private _cachedSource As String
     Private Function LoadTextStream(ByVal Path As String, Optional ByVal appendEndSegment As Boolean = True) As System.IO.MemoryStream
         Dim NewSegLine As String
         ' Returns the same cached instance, rewound. Option Compare Text makes the path match
@@ -175,9 +173,5 @@ Partial Public Class PolyFileWriter
     Private Function HashByte(ByVal L As Integer, ByVal R As Integer, ByVal RxL As Integer) As Byte
         Return (RxL * 25 + L * 5 + R) Mod 255
     End Function
-#Region " Private State "
-    Private _filterCoefficients() As Integer
-
-#End Region
 End Class
 End Namespace

@@ -3,7 +3,6 @@ Imports System.IO
 Imports Microsoft.VisualBasic.FileIO
 Namespace BraveRia
 Partial Public Class PolyFileWriter
-    Private _filePath As String
     ''' <summary>
     ''' Writes the IBF to file.
     ''' </summary>

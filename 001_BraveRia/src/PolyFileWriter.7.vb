@@ -5,7 +5,6 @@ Imports OpenTK
 
 Namespace BraveRia
 Partial Public Class PolyFileWriter
-    Private _metadata As Dictionary(Of String, String)
 
 #Region "Generic Methoden"
 

@@ -6,10 +6,6 @@ Imports Support
 Namespace BraveRia
 Partial Public Class PolyFileWriter
 
-    Private _positions As List(Of Vector3)
-    Private _overrideColors As Dictionary(Of Integer, Color)
-    Private _positionProperties As Dictionary(Of String, String)
-    Private _dataOffset As Long
 
     Private Sub ReadVertices(ByVal FileName As String)
         Dim Data As String = ""

@@ -68,7 +68,8 @@ Partial Public Class STL
         End Get
     End Property
     ''' <summary>
-    ''' Starts as the zero vector and is only widened by loads with CalcBoundingBox, never reset.
+    ''' Starts empty (minimum above maximum) and is only widened by loads with CalcBoundingBox,
+    ''' never reset.
     ''' </summary>
     Public ReadOnly Property BoundingBoxMin() As Vector3
         Get

@@ -12,8 +12,8 @@ Partial Public Class STL
         Dim dd As Double
         Dim c, fort As Integer
         ' Runs only with LoadDataInfo CalcBoundingBox. Min and max start from their current
-        ' values, zero on a new instance, and are never reset, so the box always contains the
-        ' origin and grows across loads.
+        ' values, an empty box on a new instance, and are never reset, so the box grows across
+        ' loads.
         If _loadDataInfo = DataInfo.CalcBoundingBox Then
             fort = 2
             ' Only indexes 0 to 2 are scanned, so the normal at index 3 never affects the box.

@@ -39,7 +39,7 @@ Partial Public Class STL
         If data Is Nothing OrElse data.Length = 0 Then Return Nothing
         Dim line(), endfacet(), outerloop(), endloop(), facet() As Byte
         Try
-            line = AsciiEncoding.GetBytes("solid AUTOGEN")
+            line = AsciiEncoding.GetBytes("solid AUTOGEN" + vbCr)
             endfacet = AsciiEncoding.GetBytes("endfacet" + vbCr)
             outerloop = AsciiEncoding.GetBytes("outer loop" + vbCr)
             endloop = AsciiEncoding.GetBytes(" endloop" + vbCr)
@@ -82,6 +82,7 @@ Partial Public Class STL
                             f.Write(k, 0, k.Length)
                         Next
                         f.Write(endloop, 0, endloop.Length)
+                        f.Write(endfacet, 0, endfacet.Length)
                     End If
                 Next
             Else
@@ -107,10 +108,12 @@ Partial Public Class STL
                             f.Write(k, 0, k.Length)
                         Next
                         f.Write(endloop, 0, endloop.Length)
+                        f.Write(endfacet, 0, endfacet.Length)
                     End If
                 Next
             End If
-            f.Write(endfacet, 0, endfacet.Length)
+            line = AsciiEncoding.GetBytes("endsolid AUTOGEN" + vbCr)
+            f.Write(line, 0, line.Length)
         Catch
             f.Dispose()
             Throw
@@ -162,9 +165,9 @@ Partial Public Class STL
         Dim f As MemoryStream = New MemoryStream
         Try
             ' The binary header is exactly 80 bytes. A shorter _headerSection is padded with
-            ' spaces, so an empty one becomes 80 spaces.
+            ' spaces, so an empty one becomes 80 spaces, and a longer one is cut.
             Dim header As String = IIf(_headerSection.Length < 80, _headerSection + Space(80 - _headerSection.Length), _
-                Mid(_headerSection, 1, 80) + _DEFAULTHEADER).ToString
+                Mid(_headerSection, 1, 80)).ToString
             Dim s() As Byte = AsciiEncoding.GetBytes(header)
             f.Write(s, 0, s.Length)
             Dim count(3) As Byte

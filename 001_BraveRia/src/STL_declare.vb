@@ -36,14 +36,14 @@ Partial Public Class STL
     Private _loadDataInfo As DataInfo = DataInfo.None
 
     ''' <summary>
-    ''' Minimalbox will be filled by load with ListModeBoundingBox
+    ''' Minimalbox will be filled by load with ListModeBoundingBox; it starts above any value
     ''' </summary>
-    Private _boundingBoxMin As Vector3
+    Private _boundingBoxMin As Vector3 = New Vector3(Single.MaxValue)
 
     ''' <summary>
-    ''' Maximalbox will be filled by load with ListModeBoundingBox
+    ''' Maximalbox will be filled by load with ListModeBoundingBox; it starts below any value
     ''' </summary>
-    Private _boundingBoxMax As Vector3
+    Private _boundingBoxMax As Vector3 = New Vector3(Single.MinValue)
 
 End Class
 End Namespace

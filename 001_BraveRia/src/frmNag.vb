@@ -3,6 +3,10 @@ Public Class frmNag
 
     'members
     Private Shared sw As Stopwatch
+    ''' <summary>Timer interval in ms, countdown seconds, and seconds until the button enables.</summary>
+    Private Const Dev_LimitExpireWarning As Integer = 1000
+    Private Const DevTotalNagWarnTime As Integer = 3
+    Private Const Dev_LimitExpireCalc As Double = 2.5
 
     'properties
     Public Property RichText() As String
