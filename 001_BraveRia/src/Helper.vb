@@ -7,6 +7,14 @@ Public Class Helper
 
     Private Shared enc As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
 
+    ''' <summary>
+    ''' Vertex budgets of the display that ValidDataSize checks against, and the cap per entity.
+    ''' </summary>
+    Private Const MaximumFacets As Integer = 1000000
+    Private Const MaximumPoints As Integer = 2000000
+    Private Const MaximumLines As Integer = 4000000
+    Private Const MaximumEntityVertices As Integer = 1000000
+
     Public Shared Function Bounds(ByVal boundingBoxes As Vector3()()) As Vector3()
         Dim minBound As New Vector3(Single.MaxValue)
         Dim maxBound As New Vector3(Single.MinValue)
@@ -52,11 +60,11 @@ Public Class Helper
     End Function
 
     Public Shared Function AutoScaleData(ByRef data As List(Of Vector3()()), ByRef boundingBox As Vector3()) As Boolean
-        Return AutoScaleData(data, boundingBox, 1, 1000, 1000, 0.001)
+        Return AutoScaleData(data, boundingBox, 1, 1000, 1000, 1000)
     End Function
 
     Public Shared Function AutoScaleData(ByRef data As List(Of Vector3()()), ByRef boundingBox As Vector3(), ByVal minSizeBeforeMult1kScaling As Single, ByVal maxSizeBeforeDiv1kScaling As Single) As Boolean
-        Return AutoScaleData(data, boundingBox, minSizeBeforeMult1kScaling, maxSizeBeforeDiv1kScaling, 1000.0F, 0.001F)
+        Return AutoScaleData(data, boundingBox, minSizeBeforeMult1kScaling, maxSizeBeforeDiv1kScaling, 1000.0F, 1000.0F)
     End Function
 
     Public Shared Function AutoScaleData(ByRef data As List(Of Vector3()()), ByRef boundingBox As Vector3(), ByVal minSizeBeforeMultScaling As Single, ByVal maxSizeBeforeDivScaling As Single, ByVal multScalingFactor As Single, ByVal divScalingFactor As Single) As Boolean
@@ -160,31 +168,29 @@ Public Class Helper
 
         If Data IsNot Nothing Then
             Dim VertexCount As Int64 = 0
-            Dim AllContentsLengthSortAsc As New SortedDictionary(Of Integer, Integer)
-
             Dim i As Integer
             For i = 0 To Data.Count - 1
                 VertexCount += Data(i).Length
-                AllContentsLengthSortAsc.Add(Data(i).Length, i)
             Next
 
             If VertexCount > MaximumFacets Then
 
                 If VertexCount > MaximumLines Then
 
-                    Dim IndexToContentsLength As New List(Of Integer)(AllContentsLengthSortAsc.Keys)
+                    ' Entity indexes from the shortest entity to the longest. Entities longer than
+                    ' the cap are cut to it, keeping their first elements, until the data fits.
+                    Dim lengths As Integer() = Data.Select(Function(entity) entity.Length).ToArray()
+                    Dim IndexToContentsLength As List(Of Integer) = Enumerable.Range(0, lengths.Length).OrderBy(Function(k) lengths(k)).ToList()
                     Dim consumedIndices As Integer = 0
                     Do
-                        If CType(Data(IndexToContentsLength(consumedIndices)).Length < MaximumEntityVertices, Boolean) = False Then
-                            Data(IndexToContentsLength(consumedIndices)) = New Vector3(MaximumEntityVertices - 1)() {}
-                        Else
+                        Dim entityLength As Integer = Data(IndexToContentsLength(consumedIndices)).Length
+                        If entityLength > MaximumEntityVertices Then
                             ReDim Preserve Data(IndexToContentsLength(consumedIndices))(MaximumEntityVertices - 1)
+                            VertexCount -= entityLength - MaximumEntityVertices
                         End If
 
-                        VertexCount -= Data(IndexToContentsLength(consumedIndices)).Length
-
                         consumedIndices += 1
-                    Loop While VertexCount > MaximumLines
+                    Loop While VertexCount > MaximumLines AndAlso consumedIndices < Data.Count
 
                     ShrinkingOrReplacementRequired = True
                     allowLines = False
@@ -220,10 +226,11 @@ Public Class Helper
                 des.IV = GenerateKey("", des.BlockSize \ 8)
 
                 Dim plaintext As String = Decrypt(encryptedString, des)
-                If plaintext.ToLowerInvariant.Contains("true") AndAlso plaintext.Length = 4 Then
+                ' Encrypt marks True with 't' and no 'f' anywhere in its text, False the other way round.
+                If plaintext.Contains("t"c) AndAlso Not plaintext.Contains("f"c) Then
                     couldBeDecrypted = True
                     decryptedBoolean = True
-                ElseIf plaintext.ToLowerInvariant.Contains("false") AndAlso plaintext.Length = 5 Then
+                ElseIf plaintext.Contains("f"c) AndAlso Not plaintext.Contains("t"c) Then
                     couldBeDecrypted = True
                     decryptedBoolean = False
                 Else
@@ -557,7 +564,7 @@ Public Class Helper
 
         stringBuilder.Append(CharacterIndexToCharacter(IndexCounter))
 
-        For i As Integer = 0 To numberOfCharacters - 1
+        For i As Integer = 0 To numberOfCharacters - 2
             ASCIIValue = SecureNext(0, LengthMinusNonAlphanumeric)
             stringBuilder.Append(CharacterIndexToCharacter(ASCIIValue))
         Next i
@@ -571,7 +578,8 @@ Public Class Helper
         Using rng As New Security.Cryptography.RNGCryptoServiceProvider
             rng.GetBytes(buffer)
         End Using
-        Dim range As Long = CLng(maxValue) - minValue
+        ' Both bounds can be drawn.
+        Dim range As Long = CLng(maxValue) - minValue + 1
         Return CInt(minValue + (BitConverter.ToUInt32(buffer, 0) Mod range))
     End Function
 

@@ -1257,9 +1257,32 @@ Partial Public Class OBJ
             End If
         Next
 
-        m_Polys.Add(lni.ToArray())
-        m_PolyNormals.Add(lnv.ToArray())
-        m_PolyTextures.Add(lnt.ToArray())
+        addPoly(lni.ToArray(), lnv.ToArray(), lnt.ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' addIndexedPoly for positions only. The face gets empty normal and texture entries, so the
+    ''' three face lists stay in step.
+    ''' </summary>
+    Private Sub addIndexedPolyGeometry(line As String)
+        Dim lineData As String() = line.Split(m_lineSeparators, StringSplitOptions.RemoveEmptyEntries)
+        Dim lni As New List(Of Integer)
+        Dim val As Integer
+        For layers As Integer = 1 To lineData.Length - 1
+            If Integer.TryParse(lineData(layers).Split(m_slashSeparators)(0), val) Then
+                ' Negative indices count back from the locations read so far, as in addIndexedPoly.
+                val -= 1
+                If val < 0 Then val = m_Locations.Count + val + 1
+                lni.Add(val)
+            End If
+        Next
+        addPoly(lni.ToArray(), New Integer() {}, New Integer() {})
+    End Sub
+
+    Private Sub addPoly(positions As Integer(), normals As Integer(), textures As Integer())
+        m_Polys.Add(positions)
+        m_PolyNormals.Add(normals)
+        m_PolyTextures.Add(textures)
 
         'track polygon per material
         If m_isCurrentMaterialUdg Then
@@ -1275,6 +1298,38 @@ Partial Public Class OBJ
         End If
         m_currentPoly += 1
 
+    End Sub
+
+    ''' <summary>
+    ''' Makes the material named from the eighth character on current; each following face is
+    ''' recorded under it.
+    ''' </summary>
+    Private Sub useMaterial(line As String)
+        m_currentMaterial = Mid(line, 8)
+        m_isCurrentMaterialUdg = True
+    End Sub
+
+    ''' <summary>
+    ''' Reads the material library into MtlFileContents and its colours into the material maps:
+    ''' Ka ambient, Kd emissive (read back by MaterialKD) and Ks specular, each under the name of
+    ''' the newmtl line before it.
+    ''' </summary>
+    Private Sub loadMaterialFile(ByVal path As String)
+        m_MtlFileContents = My.Computer.FileSystem.ReadAllText(path)
+        Dim material As String = ""
+        For Each line As String In m_MtlFileContents.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            line = line.Trim()
+            Select Case line.Split(m_lineSeparators)(0).ToUpperInvariant()
+                Case "NEWMTL"
+                    material = Mid(line, 8)
+                Case "KA"
+                    addColorAmbient(line, material)
+                Case "KD"
+                    addColorEmissive(line, material)
+                Case "KS"
+                    addColorSpecular(line, material)
+            End Select
+        Next
     End Sub
 
     ''' <summary>
