@@ -282,13 +282,6 @@ Partial Public Class IBFData
             End If
         End Sub
 
-        Partial Private Class BSplineEvaluator
-            Private Shared _cachedValue As Integer
-
-            Public Sub New()
-            End Sub
-        End Class
-
     End Class
 
 End Class

@@ -1,6 +1,6 @@
 Namespace BraveRia
 Partial Public Class IBFData
-    Partial Class Nurb
+    Partial Public Class NurbSurface
 #Region "Boring Stuff"
         ''' <summary>
         ''' Straight segment between two points, evaluated as Start + t * Delta.

@@ -1,7 +1,7 @@
 Namespace BraveRia
 Partial Public Class IBFData
 #Region "Contents of .ibf file"
-	Partial Public Class Nurb
+	Partial Public Class NurbSurface
 
 		Partial Private Class BezierConverter
 

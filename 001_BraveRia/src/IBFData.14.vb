@@ -3,8 +3,6 @@ Partial Public Class IBFData
     Partial Public Class NurbSurface
         Partial Private Class BernsteinMatrix
 
-            Public Data As Single()()
-
             Public ReadOnly Property HasZeroRow() As Boolean
                 Get
                     Dim bNonRemovableKnotFound As Boolean = False
@@ -51,7 +49,7 @@ Partial Public Class IBFData
 
             Public ReadOnly Property HasZeroDiagonal() As Boolean
                 Get
-                    Dim bCompatibleVectors As Boolean = Me.IsCompatible
+                    Dim bCompatibleVectors As Boolean = Me.IsSquare
                     Dim bFlag As Boolean
 
                     bFlag = bFlag

@@ -14,26 +14,26 @@ Partial Public Class IBFData
 
         For Each record In _prismStore
 
-            ' Elements 0-35 must exist: six triples, then nine pairs.
-            triangles.Add(New Integer() {record(0), record(1), record(2)})
+            ' A prism has six corners: 0-2 one end, 3-5 the other in the same order. Each end is
+            ' a triangle and each side a quad of two triangles; nine edges join the corners.
+            triangles.Add(New Integer() {record(0), record(2), record(1)})
             triangles.Add(New Integer() {record(3), record(4), record(5)})
-            triangles.Add(New Integer() {record(6), record(7), record(8)})
-            triangles.Add(New Integer() {record(9), record(10), record(11)})
-            triangles.Add(New Integer() {record(12), record(13), record(14)})
-            triangles.Add(New Integer() {record(15), record(16), record(17)})
-            edges.Add(New Integer() {record(18), record(19)})
-            edges.Add(New Integer() {record(20), record(21)})
-            edges.Add(New Integer() {record(22), record(23)})
-            edges.Add(New Integer() {record(24), record(25)})
-            edges.Add(New Integer() {record(26), record(27)})
-            edges.Add(New Integer() {record(28), record(29)})
-            edges.Add(New Integer() {record(30), record(31)})
-            edges.Add(New Integer() {record(32), record(33)})
-            edges.Add(New Integer() {record(34), record(35)})
-            ' The trailing list runs from element 36 to Length - 4, so the last three elements are
-            ' left out; a 45-element record yields elements 36-41.
-            Dim lastIndex = record.Length - 4
-            For i = 36 To lastIndex Step 1
+            triangles.Add(New Integer() {record(0), record(1), record(4)})
+            triangles.Add(New Integer() {record(0), record(4), record(3)})
+            triangles.Add(New Integer() {record(1), record(2), record(5)})
+            triangles.Add(New Integer() {record(1), record(5), record(4)})
+            triangles.Add(New Integer() {record(2), record(0), record(3)})
+            triangles.Add(New Integer() {record(2), record(3), record(5)})
+            edges.Add(New Integer() {record(0), record(1)})
+            edges.Add(New Integer() {record(1), record(2)})
+            edges.Add(New Integer() {record(2), record(0)})
+            edges.Add(New Integer() {record(3), record(4)})
+            edges.Add(New Integer() {record(4), record(5)})
+            edges.Add(New Integer() {record(5), record(3)})
+            edges.Add(New Integer() {record(0), record(3)})
+            edges.Add(New Integer() {record(1), record(4)})
+            edges.Add(New Integer() {record(2), record(5)})
+            For i = 0 To 5
                 Call indices.Add(record(i))
             Next
         Next

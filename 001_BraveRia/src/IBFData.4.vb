@@ -9,46 +9,45 @@ Partial Public Class IBFData
         ' A missing or empty store leaves all three output lists unchanged.
         If (Me._hexagonalStore Is Nothing) OrElse (Me._hexagonalStore.Count = 0) Then Exit Sub
 
-        ' Each array must hold at least 12 indices, since spArc(11) is read. Each one adds 12
-        ' triangles and 12 edge pairs.
+        ' A hexahedron has eight corners: 0-3 one face, 4-7 the opposite one in the same order.
+        ' Each of its six quad faces adds two triangles, and twelve edges join the corners.
         For Each spArc As Integer() In Me._hexagonalStore
 
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(0), spArc(1), spArc(2)})
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(0), spArc(3), spArc(4)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(0), spArc(2), spArc(1)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(0), spArc(3), spArc(2)})
 
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(5), spArc(6), spArc(7)})
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(5), spArc(8), spArc(9)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(4), spArc(5), spArc(6)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(4), spArc(6), spArc(7)})
 
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(0), spArc(10), spArc(5)})
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(10), spArc(5), spArc(11)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(0), spArc(1), spArc(5)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(0), spArc(5), spArc(4)})
 
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(1), spArc(6), spArc(3)})
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(6), spArc(3), spArc(8)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(1), spArc(2), spArc(6)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(1), spArc(6), spArc(5)})
 
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(2), spArc(10), spArc(7)})
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(10), spArc(7), spArc(11)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(2), spArc(3), spArc(7)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(2), spArc(7), spArc(6)})
 
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(4), spArc(9), spArc(0)})
-            pFaceGroupSegments3DData.Add(New Integer() {spArc(9), spArc(0), spArc(10)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(3), spArc(0), spArc(4)})
+            pFaceGroupSegments3DData.Add(New Integer() {spArc(3), spArc(4), spArc(7)})
 
             'Segment
             pFaceGroupSegments2DData.Add(New Integer() {spArc(0), spArc(1)})
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(0), spArc(4)})
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(5), spArc(7)})
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(5), spArc(9)})
-
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(0), spArc(5)})
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(1), spArc(3)})
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(2), spArc(7)})
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(4), spArc(0)})
             pFaceGroupSegments2DData.Add(New Integer() {spArc(1), spArc(2)})
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(3), spArc(4)})
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(6), spArc(8)})
-            pFaceGroupSegments2DData.Add(New Integer() {spArc(7), spArc(9)})
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(2), spArc(3)})
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(3), spArc(0)})
 
-            ' This adds spArc(0) through spArc(Length - 9) as key vertices. A 12-entry array adds
-            ' 4 of them.
-            For a As Integer = 0 To spArc.Length - 9 Step 1
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(4), spArc(5)})
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(5), spArc(6)})
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(6), spArc(7)})
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(7), spArc(4)})
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(0), spArc(4)})
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(1), spArc(5)})
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(2), spArc(6)})
+            pFaceGroupSegments2DData.Add(New Integer() {spArc(3), spArc(7)})
+
+            ' The eight corners are the key vertices.
+            For a As Integer = 0 To 7 Step 1
                 pFaceGroupSegmentsIndexes.Add(spArc(a))
             Next
 

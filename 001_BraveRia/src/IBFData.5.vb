@@ -75,7 +75,9 @@ Partial Public Class IBFData
         End Sub
 
         Public Function Clone() As IBFData.Circle
-            Return New Circle(DirectCast(Me._definingIndexes.Clone(), Integer()))
+            Dim copy As New Circle(DirectCast(Me._definingIndexes.Clone(), Integer()))
+            copy._isFullCircle = Me._isFullCircle
+            Return copy
         End Function
     End Class
 
@@ -93,16 +95,16 @@ Partial Public Class IBFData
         For Each cyl As Cylinder In Me._cylinderStore
             cyl.GenerateData(Vertices)
             Dim indx = cyl.GeneratedIndexes
-            ' Entries 0 and 1 are not triangle corners; triangles start at entry 2.
-            index = 2
-            Do While index <= indx.Length - 1
+            ' Every three entries from entry 0 are one triangle.
+            index = 0
+            Do While index <= indx.Length - 3
                 triIndex.Add(New Integer() {indx(index), indx(index + 1), indx(index + 2)})
                 index += 3
             Loop
-            ' Edges are the first two corners of each triangle from the second on: entries 5-6,
-            ' 8-9 and so on.
-            index = 5
-            Do While index <= indx.Length - 4
+            ' Edges are the first two corners of each triangle from the second on: entries 3-4,
+            ' 6-7 and so on.
+            index = 3
+            Do While index <= indx.Length - 3
                 arcIndex.Add(New Integer() {indx(index), indx(index + 1)})
                 index += 3
             Loop

@@ -71,6 +71,24 @@ Partial Public Class IBFData
 			BuildVertices(vertexData)
 		End Sub
 
+		''' <summary>
+		''' Lays the knots out as _vCount rows of _uCount vertex indices, looks up their positions
+		''' and tessellates the patch from them.
+		''' </summary>
+		Private Sub BuildVertices(ByRef vertexData As List(Of Vector3))
+			Dim rows(_vCount - 1) As List(Of Integer)
+			Dim positions(_vCount - 1) As List(Of Vector3)
+			For v As Integer = 0 To _vCount - 1
+				rows(v) = New List(Of Integer)
+				positions(v) = New List(Of Vector3)
+				For u As Integer = 0 To _uCount - 1
+					rows(v).Add(_knotPoints(v * _uCount + u))
+					positions(v).Add(vertexData(rows(v)(u)))
+				Next
+			Next
+			TessellatePatch(vertexData, rows, positions, _alongU, _alongV)
+		End Sub
+
 		Public Function Clone() As NurbSurface
 			' Both subdivision flags are packed into one Integer argument as a sum of per-flag
 			' values. The knot array is cloned so the copy and the original do not share it.

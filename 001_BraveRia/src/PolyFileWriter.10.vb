@@ -69,61 +69,61 @@ Namespace BraveRia
                 ' Indices still point at the source body's vertices. The transformed point is
                 ' matched by exact float equality, so a point that differs only by rounding
                 ' becomes a new vertex.
-                Dim rv = Vector3.Transform(_positions(_obj.Triangles(i)(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Triangles(i)(t)), _result)
                 _obj.Triangles(i)(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next
         For i = 0 To _obj.Quads.Count - 1
             For t = 0 To _obj.Quads(i).Length - 1
-                Dim rv = Vector3.Transform(_positions(_obj.Quads(i)(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Quads(i)(t)), _result)
                 _obj.Quads(i)(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next
         For i = 0 To _obj.Tets.Count - 1
             For t = 0 To _obj.Tets(i).Length - 1
-                Dim rv = Vector3.Transform(_positions(_obj.Tets(i)(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Tets(i)(t)), _result)
                 _obj.Tets(i)(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next
         For i = 0 To _obj.Pyramids.Count - 1
             For t = 0 To _obj.Pyramids(i).Length - 1
-                Dim rv = Vector3.Transform(_positions(_obj.Pyramids(i)(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Pyramids(i)(t)), _result)
                 _obj.Pyramids(i)(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next
         For i = 0 To _obj.Prisms.Count - 1
             For t = 0 To _obj.Prisms(i).Length - 1
-                Dim rv = Vector3.Transform(_positions(_obj.Prisms(i)(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Prisms(i)(t)), _result)
                 _obj.Prisms(i)(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next
         For i = 0 To _obj.Hexagonals.Count - 1
             For t = 0 To _obj.Hexagonals(i).Length - 1
-                Dim rv = Vector3.Transform(_positions(_obj.Hexagonals(i)(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Hexagonals(i)(t)), _result)
                 _obj.Hexagonals(i)(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next
         For i = 0 To _obj.Circles.Count - 1
             For t = 0 To _obj.Circles(i).DefiningIndexes.Length - 1
-                Dim rv = Vector3.Transform(_positions(_obj.Circles(i).DefiningIndexes(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Circles(i).DefiningIndexes(t)), _result)
                 _obj.Circles(i).DefiningIndexes(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next
         For i = 0 To _obj.Cylinders.Count - 1
             For t = 0 To _obj.Cylinders(i).DefiningIndexes.Length - 1
-                Dim rv = Vector3.Transform(_positions(_obj.Cylinders(i).DefiningIndexes(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Cylinders(i).DefiningIndexes(t)), _result)
                 _obj.Cylinders(i).DefiningIndexes(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next
         For i = 0 To _obj.Polys.Count - 1
             For t = 0 To _obj.Polys(i).DefiningIndexes.Length - 1
-                Dim rv = Vector3.Transform(_positions(_obj.Polys(i).DefiningIndexes(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Polys(i).DefiningIndexes(t)), _result)
                 _obj.Polys(i).DefiningIndexes(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next
         For i = 0 To _obj.Nurbs.Count - 1
             For t = 0 To _obj.Nurbs(i).KnotPoints.Length - 1
-                Dim rv = Vector3.Transform(_positions(_obj.Nurbs(i).KnotPoints(t)), _result)
+                Dim rv = Vector3.TransformPosition(_positions(_obj.Nurbs(i).KnotPoints(t)), _result)
                 _obj.Nurbs(i).KnotPoints(t) = GetOrAddVertex(indexPoints, rv)
             Next
         Next

@@ -24,16 +24,16 @@ Partial Public Class PolyFileWriter
         Call theStream.Write(f, 0, 4)
     End Sub
     ''' <summary>
-    ''' Writes the low numExpectedChildren bytes of firstOffset as hex text, most significant first.
-    ''' Each byte gives two digits, e.g. 0x1A2B with 4 gives "00001A2B". numExpectedChildren must be
-    ''' 1 to 8.
+    ''' Writes firstOffset as numExpectedChildren hex digits, most significant first. Each byte
+    ''' gives two digits, e.g. 0x1A2B with 8 gives "00001A2B". numExpectedChildren must be an even
+    ''' number from 2 to 16.
     ''' </summary>
     Private Sub WriteHexLongAt(ByRef theStream As System.IO.MemoryStream, ByVal firstOffset As Long, ByVal secondOffset As Long, ByVal numExpectedChildren As Integer)
         Dim relBracketVal() As Byte
         relBracketVal = BitConverter.GetBytes(firstOffset)
         Dim SB As New System.Text.StringBuilder
         Dim j As Integer
-        For j = numExpectedChildren - 1 To 0 Step -1
+        For j = numExpectedChildren \ 2 - 1 To 0 Step -1
             Call SB.Append(Hex(relBracketVal(j)).PadLeft(2, "0"c))
         Next
         relBracketVal = _textEncoding.GetBytes(SB.ToString)
