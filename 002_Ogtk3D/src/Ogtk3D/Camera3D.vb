@@ -131,6 +131,7 @@ Public Class Camera3D
         pCameraUp = New Vector3(0, 1, 0)
         pCameraRight = New Vector3(1, 0, 0)
         pGlobalSize = defaultFov
+        RefreshViewportSize()
         CreateCameraInverseTransform()
     End Sub
     Public Sub Reset()
@@ -138,6 +139,7 @@ Public Class Camera3D
         pCameraUp = New Vector3(0, 1, 0)
         pCameraRight = New Vector3(1, 0, 0)
         pGlobalSize = defaultFov
+        RefreshViewportSize()
         CreateCameraInverseTransform()
     End Sub
     Public Sub ViewportSize(ByVal viewportWidth As Integer, ByVal viewportHeight As Integer)
@@ -312,7 +314,6 @@ Public Class Camera3D
     End Function
     Public Sub SetCurrentView(ByVal direction As Enums.ViewDirection)
         Dim newDir As Vector3, newUp As Vector3
-        Dim rotation As Quaternion
 
         Select Case direction
             Case Enums.ViewDirection.Back
@@ -420,12 +421,10 @@ Public Class Camera3D
                 Exit Sub
         End Select
 
-        ' Align pCameraForward with the target direction.
-        rotation = Quaternion.FromAxisAngle(Vector3.Cross(Me.pCameraForward, newDir), Vector3.CalculateAngle(Me.pCameraForward, newDir))
-        ' The position is rotated about the world origin, which keeps its distance from the
-        ' origin.
-        pCameraPos = Vector3.Transform(pCameraPos, rotation)
-        pCameraForward = Vector3.Transform(pCameraForward, rotation)
+        ' Take the target direction. The position keeps its distance from the world origin and
+        ' looks through it.
+        pCameraPos = -newDir * pCameraPos.Length
+        pCameraForward = newDir
 
         ' Align pCameraUp with the target direction.
         pCameraUp = newUp

@@ -174,6 +174,7 @@ Public ReadOnly Property IsReady() As Boolean
                 ' A zero width or height, for example when the form is minimised, makes the Bitmap
                 ' constructor throw ArgumentException, which reaches the caller through the
                 ' rethrow below.
+                Me.OpenGlView.MakeCurrent()
                 Dim shot As New Bitmap(Me.OpenGlView.ClientSize.Width, Me.OpenGlView.ClientSize.Height)
                 Dim data As BitmapData = shot.LockBits(OpenGlView.ClientRectangle, ImageLockMode.WriteOnly, Imaging.PixelFormat.Format24bppRgb)
 
@@ -491,10 +492,10 @@ Public ReadOnly Property GraphicsProperties() As Dictionary(Of String, String)
     ''' <param name="color">Color to be assigned to the global ambient light</param>
     ''' <remarks></remarks>
     Public Sub SetAmbientLightColor(ByVal color As Color)
-        ' This overload stores alpha first, then red, green and blue, and requests a repaint once
-        ' GL is ready.
-        _ambientColor = New Single() {CType(color.A / 255, Single), CType(color.R / 255, Single), _
-                                          CType(color.G / 255, Single), CType(color.B / 255, Single)}
+        ' Stores red, green, blue, alpha like the property, and requests a repaint once GL is
+        ' ready.
+        _ambientColor = New Single() {CType(color.R / 255, Single), CType(color.G / 255, Single), _
+                                          CType(color.B / 255, Single), CType(color.A / 255, Single)}
 
         If _glReady Then Me.Invalidate()
 
@@ -507,10 +508,10 @@ Public ReadOnly Property GraphicsProperties() As Dictionary(Of String, String)
     ''' <remarks></remarks>
     Public Sub SetAmbientLightColor(ByVal rgb() As Byte)
         ' Nothing or fewer than three bytes leaves the colour unchanged with no repaint, and extra
-        ' elements are ignored. A leading 1 is stored before the scaled components, e.g. 255 gives
+        ' elements are ignored. An opaque alpha of 1 follows the scaled components, e.g. 255 gives
         ' 1.0 and 128 gives about 0.502.
         If rgb IsNot Nothing AndAlso rgb.Length >= 3 Then
-            _ambientColor = New Single() {1, CType(rgb(0) / 255, Single), CType(rgb(1) / 255, Single), CType(rgb(2) / 255, Single)}
+            _ambientColor = New Single() {CType(rgb(0) / 255, Single), CType(rgb(1) / 255, Single), CType(rgb(2) / 255, Single), 1}
 
             If _glReady Then Me.Invalidate()
         End If
@@ -526,7 +527,7 @@ Public ReadOnly Property GraphicsProperties() As Dictionary(Of String, String)
         ' 255 or below 0 give components outside 0 to 1, which the AmbientLightColor getter cannot
         ' convert to Byte.
         If rgb IsNot Nothing AndAlso rgb.Length >= 3 Then
-            _ambientColor = New Single() {1, CType(rgb(0) / 255, Single), CType(rgb(1) / 255, Single), CType(rgb(2) / 255, Single)}
+            _ambientColor = New Single() {CType(rgb(0) / 255, Single), CType(rgb(1) / 255, Single), CType(rgb(2) / 255, Single), 1}
 
             If _glReady Then Me.Invalidate()
         End If
@@ -541,7 +542,7 @@ Public ReadOnly Property GraphicsProperties() As Dictionary(Of String, String)
         ' Components are stored as given, so they are expected in 0 to 1 for the getter's Byte
         ' conversion to succeed.
         If rgb IsNot Nothing AndAlso rgb.Length >= 3 Then
-            _ambientColor = New Single() {1, rgb(0), rgb(1), rgb(2)}
+            _ambientColor = New Single() {rgb(0), rgb(1), rgb(2), 1}
 
             If _glReady Then Me.Invalidate()
         End If
@@ -579,10 +580,9 @@ Public Property SpecularColor() As Color
     ''' <param name="color">Color to be assigned to the global specular light</param>
     ''' <remarks></remarks>
     Public Sub SetSpecularColor(ByVal color As Color)
-        ' This follows the same layout as SetAmbientLightColor: alpha first, then red, green and
-        ' blue.
-        _diffuseColor = New Single() {CType(color.A / 255, Single), CType(color.R / 255, Single), _
-                                                 CType(color.G / 255, Single), CType(color.B / 255, Single)}
+        ' This follows the same layout as SetAmbientLightColor: red, green, blue, alpha.
+        _diffuseColor = New Single() {CType(color.R / 255, Single), CType(color.G / 255, Single), _
+                                                 CType(color.B / 255, Single), CType(color.A / 255, Single)}
 
         If _glReady Then Me.Invalidate()
 
@@ -594,10 +594,10 @@ Public Property SpecularColor() As Color
     ''' <param name="rgb">3 values representing Red, Green, Blue colors in this order</param>
     ''' <remarks></remarks>
     Public Sub SetSpecularColor(ByVal rgb() As Byte)
-        ' Nothing or fewer than three bytes leaves the colour unchanged; a leading 1 precedes the
-        ' scaled components.
+        ' Nothing or fewer than three bytes leaves the colour unchanged; an opaque alpha of 1
+        ' follows the scaled components.
         If rgb IsNot Nothing AndAlso rgb.Length >= 3 Then
-            _diffuseColor = New Single() {1, CType(rgb(0) / 255, Single), CType(rgb(1) / 255, Single), CType(rgb(2) / 255, Single)}
+            _diffuseColor = New Single() {CType(rgb(0) / 255, Single), CType(rgb(1) / 255, Single), CType(rgb(2) / 255, Single), 1}
 
             If _glReady Then Me.Invalidate()
         End If
@@ -612,7 +612,7 @@ Public Property SpecularColor() As Color
         ' Integer input is divided as floating point; values outside 0 to 255 give components the
         ' SpecularColor getter cannot convert.
         If rgb IsNot Nothing AndAlso rgb.Length >= 3 Then
-            _diffuseColor = New Single() {1, CType(rgb(0) / 255, Single), CType(rgb(1) / 255, Single), CType(rgb(2) / 255, Single)}
+            _diffuseColor = New Single() {CType(rgb(0) / 255, Single), CType(rgb(1) / 255, Single), CType(rgb(2) / 255, Single), 1}
 
             If _glReady Then Me.Invalidate()
         End If
@@ -626,7 +626,7 @@ Public Property SpecularColor() As Color
     Public Sub SetSpecularColor(ByVal rgb() As Single)
         ' Components are stored unscaled and are expected in 0 to 1.
         If rgb IsNot Nothing AndAlso rgb.Length >= 3 Then
-            _diffuseColor = New Single() {1, rgb(0), rgb(1), rgb(2)}
+            _diffuseColor = New Single() {rgb(0), rgb(1), rgb(2), 1}
 
             If _glReady Then Me.Invalidate()
         End If

@@ -357,6 +357,8 @@ Partial Public Class OpenTKUserControl
                 AppLog.WriteIncStep()
             End If
 
+            ' Each control draws through its own GL context.
+            OpenGlView.MakeCurrent()
             ResetStatics()
             Dim glInfo As Dictionary(Of String, String) = QueryGlInfo()
 
@@ -489,6 +491,9 @@ Partial Public Class OpenTKUserControl
             If _enableMouseInput Then
                 AttachMouseEvents()
             End If
+            ' Painting is hooked once, whatever ApplyMouseMotion says.
+            AddHandler OpenGlView.Paint, AddressOf HandleGlPaint
+            AddHandler Me.Paint, New System.Windows.Forms.PaintEventHandler(AddressOf Me.HandleGlPaint)
             Me.Invalidate()
             ResetStatics()
 
@@ -506,8 +511,8 @@ Partial Public Class OpenTKUserControl
 
 
     Private Sub AttachMouseEvents()
-        ' Each call adds every handler again, so calling this twice makes each event fire its
-        ' handler twice.
+        ' Removing the handlers first keeps a second call from adding them twice.
+        DetachMouseEvents()
         If _glReady Then
             ' Add event handlers
             AddHandler OpenGlView.MouseDown, AddressOf HandleViewMouseDown
@@ -526,14 +531,12 @@ Partial Public Class OpenTKUserControl
             AddHandler Me.MouseWheel, New System.Windows.Forms.MouseEventHandler(AddressOf Me.HandleViewMouseWheel)
             AddHandler OpenGlView.MouseDoubleClick, AddressOf HandleViewDoubleClick
             AddHandler Me.MouseDoubleClick, New System.Windows.Forms.MouseEventHandler(AddressOf Me.HandleViewDoubleClick)
-            AddHandler OpenGlView.KeyDown, AddressOf RaiseKeyUp
-            AddHandler Me.KeyDown, New System.Windows.Forms.KeyEventHandler(AddressOf Me.RaiseKeyUp)
-            AddHandler OpenGlView.KeyUp, AddressOf RaiseKeyDown
-            AddHandler Me.KeyUp, New System.Windows.Forms.KeyEventHandler(AddressOf Me.RaiseKeyDown)
+            AddHandler OpenGlView.KeyDown, AddressOf RaiseKeyDown
+            AddHandler Me.KeyDown, New System.Windows.Forms.KeyEventHandler(AddressOf Me.RaiseKeyDown)
+            AddHandler OpenGlView.KeyUp, AddressOf RaiseKeyUp
+            AddHandler Me.KeyUp, New System.Windows.Forms.KeyEventHandler(AddressOf Me.RaiseKeyUp)
             AddHandler OpenGlView.KeyPress, AddressOf RaiseKeyPress
             AddHandler Me.KeyPress, New System.Windows.Forms.KeyPressEventHandler(AddressOf Me.RaiseKeyPress)
-            AddHandler OpenGlView.Paint, AddressOf HandleGlPaint
-            AddHandler Me.Paint, New System.Windows.Forms.PaintEventHandler(AddressOf Me.HandleGlPaint)
 
             If _isLogEnabled Then
                 AppLog.WriteLog(EmbeddedStrings.ReadString(5299))
@@ -560,14 +563,12 @@ Partial Public Class OpenTKUserControl
             RemoveHandler Me.MouseWheel, New System.Windows.Forms.MouseEventHandler(AddressOf Me.HandleViewMouseWheel)
             RemoveHandler OpenGlView.MouseDoubleClick, AddressOf HandleViewDoubleClick
             RemoveHandler Me.MouseDoubleClick, New System.Windows.Forms.MouseEventHandler(AddressOf Me.HandleViewDoubleClick)
-            RemoveHandler OpenGlView.KeyDown, AddressOf RaiseKeyUp
-            RemoveHandler Me.KeyDown, New System.Windows.Forms.KeyEventHandler(AddressOf Me.RaiseKeyUp)
-            RemoveHandler OpenGlView.KeyUp, AddressOf RaiseKeyDown
-            RemoveHandler Me.KeyUp, New System.Windows.Forms.KeyEventHandler(AddressOf Me.RaiseKeyDown)
+            RemoveHandler OpenGlView.KeyDown, AddressOf RaiseKeyDown
+            RemoveHandler Me.KeyDown, New System.Windows.Forms.KeyEventHandler(AddressOf Me.RaiseKeyDown)
+            RemoveHandler OpenGlView.KeyUp, AddressOf RaiseKeyUp
+            RemoveHandler Me.KeyUp, New System.Windows.Forms.KeyEventHandler(AddressOf Me.RaiseKeyUp)
             RemoveHandler OpenGlView.KeyPress, AddressOf RaiseKeyPress
             RemoveHandler Me.KeyPress, New System.Windows.Forms.KeyPressEventHandler(AddressOf Me.RaiseKeyPress)
-            RemoveHandler OpenGlView.Paint, AddressOf HandleGlPaint
-            RemoveHandler Me.Paint, New System.Windows.Forms.PaintEventHandler(AddressOf Me.HandleGlPaint)
 
             If _isLogEnabled Then
                 AppLog.WriteLog(EmbeddedStrings.ReadString(5350))

@@ -226,7 +226,8 @@ Partial Public Class OpenTKUserControl
 
     ''' <summary>
     ''' Axes are drawn in both modes and regardless of the Show flags. forSelection switches points,
-    ''' edges and faces between stored colours and key-derived index colours.
+    ''' edges and faces between stored colours and key-derived index colours, and leaves out the
+    ''' kinds whose HitTest flag is off.
     ''' </summary>
     Private Sub DrawGeometry(ByVal forSelection As Boolean)
 
@@ -234,15 +235,15 @@ Partial Public Class OpenTKUserControl
 
         DrawAxes()
 
-        If Me.ShowPoints Then
+        If Me.ShowPoints AndAlso (Not forSelection OrElse Me.HitTestPoints) Then
             DrawPoints(forSelection)
         End If
 
-        If Me.ShowEdges Then
+        If Me.ShowEdges AndAlso (Not forSelection OrElse Me.HitTestEdges) Then
             DrawEdges(forSelection)
         End If
 
-        If Me.ShowFaces Then
+        If Me.ShowFaces AndAlso (Not forSelection OrElse Me.HitTestFaces) Then
             DrawFaces(forSelection)
         End If
 

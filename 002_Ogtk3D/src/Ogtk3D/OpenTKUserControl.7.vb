@@ -260,7 +260,13 @@ Partial Public Class OpenTKUserControl
     Public Sub DefineCamera(cameraViewMatrix As Matrix4)
         ' Calls made before GL is ready or before a camera exists are dropped, not queued.
         If _glReady Then
-            If _camera IsNot Nothing Then _camera.SetCameraViewMatrix(cameraViewMatrix)
+            If _camera IsNot Nothing Then
+                ' From here on the camera draws with both external matrices; the other one starts
+                ' as the camera's own.
+                If Not _camera.UseExternalData Then _camera.SetProjectionMatrix(_camera.ProjectionMatrix)
+                _camera.SetCameraViewMatrix(cameraViewMatrix)
+                _camera.UseExternalData = True
+            End If
         End If
     End Sub
 
@@ -269,7 +275,11 @@ Partial Public Class OpenTKUserControl
     ''' </summary>
     Public Sub DefineProjection(projectionMatrix As Matrix4)
         If _glReady Then
-            If _camera IsNot Nothing Then _camera.SetProjectionMatrix(projectionMatrix)
+            If _camera IsNot Nothing Then
+                If Not _camera.UseExternalData Then _camera.SetCameraViewMatrix(_camera.ModelViewMatrix)
+                _camera.SetProjectionMatrix(projectionMatrix)
+                _camera.UseExternalData = True
+            End If
         End If
     End Sub
 

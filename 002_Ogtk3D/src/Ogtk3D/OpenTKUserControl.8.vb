@@ -15,6 +15,7 @@ Partial Public Class OpenTKUserControl
         ' _isRenderEnabled works as a busy flag. It is cleared for the whole pass and set again at
         ' the end, so a paint arriving meanwhile is dropped.
         If Not _glReady OrElse Not _isRenderEnabled Then Exit Sub
+        OpenGlView.MakeCurrent()
 
         ' While selecting, painting goes to RenderScene. Setting _isPanning makes the log lines
         ' appear only on the first such paint.
@@ -36,9 +37,9 @@ Partial Public Class OpenTKUserControl
         Dim sw As New Stopwatch()
         sw.Start()
 
-        ' The selection pass is told apart only by the sender's text matching this marker. That
-        ' pass draws pick colours and is never shown.
-        Dim selection As Boolean = sender.ToString() = "#HIT_TEST_SELECTION#"
+        ' The selection pass is told apart only by the sender's text matching the marker that
+        ' RenderPickBuffer sends. That pass draws pick colours and is never shown.
+        Dim selection As Boolean = sender.ToString() = Bootstrap.EmbeddedStrings.ReadString(6430)
 
         ResetStatics()
 
@@ -46,8 +47,7 @@ Partial Public Class OpenTKUserControl
             GL.Clear(ClearBufferMask.DepthBufferBit)
             GL.ClearColor(Color.LightBlue)
         Else
-            GL.Clear(ClearBufferMask.DepthBufferBit Or ClearBufferMask.ColorBufferBit)
-            GL.ClearColor(Color.White)
+            ClearPickBuffer()
         End If
 
         _camera.ApplyValuesToGL = True
@@ -113,7 +113,7 @@ Partial Public Class OpenTKUserControl
             If selection AndAlso _showBounds Then
                 GL.LineWidth(UniformLineWidth)
                 GL.DrawArrays(PrimitiveType.Lines, EdgeStart, EdgeCount)
-            Else
+            ElseIf Not selection Then
                 GL.LineWidth(AxisLineWidth)
                 GL.DrawArrays(PrimitiveType.Lines, EdgeStart, EdgeCount)
             End If
@@ -123,7 +123,7 @@ Partial Public Class OpenTKUserControl
             If selection AndAlso _useAntialiasing Then
                 GL.PointSize(UniformPointSize)
                 GL.DrawArrays(PrimitiveType.Points, PointStart, PointCount)
-            Else
+            ElseIf Not selection Then
                 GL.PointSize(ColoredPointSize)
                 GL.DrawArrays(PrimitiveType.Points, PointStart, PointCount)
             End If
@@ -223,7 +223,7 @@ Partial Public Class OpenTKUserControl
         Dim sw As New Stopwatch()
         sw.Start()
 
-        Dim selection As Boolean = sender.ToString() = "#HIT_TEST_SELECTION#"
+        Dim selection As Boolean = sender.ToString() = Bootstrap.EmbeddedStrings.ReadString(6430)
 
         If _isLogEnabled Then
             AppLog.WriteLog(Bootstrap.EmbeddedStrings.ReadString(6445) & AppLog.LogStep.ToString())
@@ -235,8 +235,7 @@ Partial Public Class OpenTKUserControl
             GL.Clear(ClearBufferMask.DepthBufferBit)
             GL.ClearColor(Color.LightBlue)
         Else
-            GL.Clear(ClearBufferMask.DepthBufferBit Or ClearBufferMask.ColorBufferBit)
-            GL.ClearColor(Color.White)
+            ClearPickBuffer()
         End If
 
         If _isLogEnabled Then AppLog.WriteIncStep()
@@ -298,6 +297,7 @@ Partial Public Class OpenTKUserControl
         If Not _glReady OrElse Not _isRenderEnabled OrElse
                shapes Is Nothing OrElse shapes.Length = 0 Then Return -1
         _isRenderEnabled = False
+        OpenGlView.MakeCurrent()
         Dim sw As New Stopwatch()
         sw.Start()
 
@@ -306,7 +306,7 @@ Partial Public Class OpenTKUserControl
         ' Set background color
         GL.ClearColor(Color.White)
 
-        GL.Clear(ClearBufferMask.DepthBufferBit)
+        GL.Clear(ClearBufferMask.DepthBufferBit Or ClearBufferMask.ColorBufferBit)
 
         ' Do transformations
         _camera.ApplyValuesToGL = True
@@ -461,7 +461,7 @@ Partial Public Class OpenTKUserControl
 
     Private Sub HandleViewDoubleClick(sender As Object, e As System.Windows.Forms.MouseEventArgs)
         ' The view resets only while the mouse is flagged as down.
-        If _isMouseDown Then Me.ResetViews()
+        If _isWireframe Then Me.ResetViews()
         RaiseEvent MouseDoubleClickPost(sender, e)
     End Sub
 #End Region

@@ -67,7 +67,7 @@ Namespace Ogtk3D
             Return ((rgb(0) * CInt(256) * CInt(256)) + (rgb(1) * CInt(256)) + rgb(2) - 0) \ 1
         End Function
 
-        Private Shared Sub ClearPickBuffer()
+        Private Sub ClearPickBuffer()
             If (_glReady) Then
                 GL.PushAttrib(AttribMask.EnableBit Or AttribMask.ColorBufferBit)
                 GL.Disable(EnableCap.Fog)

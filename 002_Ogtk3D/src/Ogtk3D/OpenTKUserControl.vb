@@ -143,18 +143,19 @@ Partial Public Class OpenTKUserControl
     Private _components As IContainer
 
     ''' <summary>
-    ''' These flags are Shared, so every instance in the process sees and changes the same values.
+    ''' Logging and the GL driver information are Shared, so every instance in the process sees the
+    ''' same values; the start-up flags belong to each control, so each one starts for itself.
     ''' </summary>
     Private Shared _isLogEnabled As Boolean = False
-    Private Shared _glReady As Boolean = False
+    Private _glReady As Boolean = False
     Private Shared _glInfo As Dictionary(Of String, String) = New Dictionary(Of String, String)
-    Private Shared _formShownFlag As Boolean = False
-    Private Shared _isValidationEnabled As Boolean = False
-    Private Shared _isDiagnosticsEnabled As Boolean = False
-    Private Shared _handleCreatedFlag As Boolean = False
-    Private Shared _isReady As Boolean = False
-    Private Shared _invalidatedFlag As Boolean = False
-    Private Shared _isDisposing As Boolean = False
+    Private _formShownFlag As Boolean = False
+    Private _isValidationEnabled As Boolean = False
+    Private _isDiagnosticsEnabled As Boolean = False
+    Private _handleCreatedFlag As Boolean = False
+    Private _isReady As Boolean = False
+    Private _invalidatedFlag As Boolean = False
+    Private _isDisposing As Boolean = False
     Private Shared _defaultScale As Single = 1.0F
 #End Region
 #End Region
@@ -193,8 +194,7 @@ Partial Public Class OpenTKUserControl
                 AppLog.WriteLog(EmbeddedStrings.ReadString(6554))
                 AppLog.WriteIncStep()
             End If
-            ' Set before TryInitialize runs. Because it is Shared, it also stays True for
-            ' instances created later.
+            ' Set before TryInitialize runs.
             _isReady = True
             ' Called with Nothing for sender and arguments, so TryInitialize must not rely on
             ' either.
