@@ -29,17 +29,16 @@ Partial Public Class OpenTKUserControl
 
         Dim i As Integer
 
-        ' Fan triangulation: a face of n indices gives n-2 triangles sharing its first corner. For
-        ' example, the quad 0,1,2,3 gives 0,1,2 and 0,2,3, which is six locations.
+        ' Fan triangulation: a face of n indices gives n-2 triangles sharing its first corner, each
+        ' its own entry. For example, the quad 0,1,2,3 gives 0,1,2 and 0,2,3.
         For i = 0 To facetIndexes.Count - 1
             Dim locs As New List(Of Vector3)
             ' Faces of one or two indices are copied unchanged as a point or a segment.
             If facetIndexes(i).Length > 2 Then
                 For j = 1 To facetIndexes(i).Length - 2
-                    locs.Add(locations(facetIndexes(i)(0)))
-                    locs.Add(locations(facetIndexes(i)(j)))
-                    locs.Add(locations(facetIndexes(i)(j + 1)))
+                    facettedLocations.Add({locations(facetIndexes(i)(0)), locations(facetIndexes(i)(j)), locations(facetIndexes(i)(j + 1))})
                 Next
+                Continue For
             Else
                 For j = 0 To facetIndexes(i).Length - 1
                     locs.Add(locations(facetIndexes(i)(j)))
@@ -98,9 +97,8 @@ Partial Public Class OpenTKUserControl
                     End If
                 Next
 
-                ' The upper bound is inclusive, so indices must hold at least FacetCount + 1
-                ' entries.
-                For i = ColorLoopStart To FacetCount
+                ' The first FacetCount indices are the facet vertices.
+                For i = 0 To FacetCount - 1
                     Dim vertexIndex As Integer = indices(i)
                     Dim loc As Vector3 = vertices(vertexIndex).Position
                     If locationColor.ContainsKey(loc) Then
@@ -145,8 +143,8 @@ Partial Public Class OpenTKUserControl
             AddVertex(vertices, Color.Red, New Vector3(0F), Vector3.UnitZ, 0, 0)
 
             ColorLoopStart = 1
-            ' Three indices per triangle. For example, 4 triangles give 12.
-            FacetCount = FacetCount2 * 3
+            ' Only reserved slots so far: no triangle, line or point is in use yet.
+            FacetCount = 0
             FacetStartIndex = i
 
             If FacetCount2 > 0 Then
@@ -154,8 +152,7 @@ Partial Public Class OpenTKUserControl
             End If
 
             EdgeStart = vertices.Count
-            ' Two vertices per edge.
-            EdgeCount = EdgeCount2 * 2
+            EdgeCount = 0
             EdgeEndIndex = i
 
             If EdgeCount2 > 0 Then
@@ -163,7 +160,7 @@ Partial Public Class OpenTKUserControl
             End If
 
             PointStart = vertices.Count
-            PointCount = PointCount2
+            PointCount = 0
             TriangleEndIndex = i
 
             If PointCount2 > 0 Then

@@ -227,42 +227,52 @@ Partial Public Class OpenTKUserControl
 #Region "IndexMapping Helper Methods"
 
     ''' <summary>
-    ''' Items share one numbering, with triangles first, then lines, then points. Triangle item 2
-    ''' maps to vertex slot ColorLoopStart + 6.
+    ''' Items share one numbering, with triangles first, then lines, then points, each kind with
+    ''' its reserved slots. The first id of a kind follows from where its slots start, so items
+    ''' added into the reserve keep the ids their slots carry. Triangle item 2 maps to vertex slot
+    ''' ColorLoopStart + 6.
     ''' </summary>
     Private Function GetTriangleIndex(index As Integer) As Integer
         Return ColorLoopStart + index * 3
     End Function
 
+    Private Function FirstLineId() As Integer
+        Return (EdgeStart - ColorLoopStart) \ 3
+    End Function
+
+    Private Function FirstPointId() As Integer
+        Return FirstLineId() + (PointStart - EdgeStart) \ 2
+    End Function
+
     Private Function GetLineIndex(index As Integer) As Integer
-        Return EdgeStart + (index - (FacetCount \ 3 + FacetCount2)) * 2
+        Return EdgeStart + (index - FirstLineId()) * 2
     End Function
 
     ''' <summary>
     ''' Points are numbered after all triangles and lines and take one slot each.
     ''' </summary>
     Private Function GetPointIndex(index As Integer) As Integer
-        Return PointStart + (index - (FacetCount \ 3 + FacetCount2) - (EdgeCount \ 2 + EdgeCount2))
+        Return PointStart + (index - FirstPointId())
     End Function
 
     Private Function IsTriangleIndex(index As Integer) As Boolean
-        Return index >= ColorLoopStart - BufferInitialized AndAlso index < FacetCount \ 3 + FacetCount2
+        Return index >= ColorLoopStart - BufferInitialized AndAlso index < FirstLineId()
     End Function
 
     Private Function IsLineIndex(index As Integer) As Boolean
-        Return index >= FacetCount \ 3 + FacetCount2 AndAlso index < EdgeCount \ 2 + EdgeCount2 + (FacetCount \ 3 + FacetCount2)
+        Return index >= FirstLineId() AndAlso index < FirstPointId()
     End Function
 
     Private Function IsPointIndex(index As Integer) As Boolean
-        Return index >= EdgeCount \ 2 + EdgeCount2 + (FacetCount \ 3 + FacetCount2) AndAlso index < PointCount + (EdgeCount \ 2 + EdgeCount2) + (FacetCount \ 3 + FacetCount2) + PointCount2
+        Return index >= FirstPointId() AndAlso index < LastFacetIndex
     End Function
 
     ''' <summary>
-    ''' Only the upper bound is checked here. The Is*Index tests decide the kind, and an index above
-    ''' LastFacetIndex falls through to the dictionary-held items.
+    ''' Only the upper bound is checked here. The Is*Index tests decide the kind, and an index from
+    ''' LastFacetIndex on falls through to the dictionary-held items.
     ''' </summary>
     Private Function IsValidIndex(index As Integer) As Boolean
-        Return index <= LastFacetIndex
+        Return index < LastFacetIndex
     End Function
 
 #End Region

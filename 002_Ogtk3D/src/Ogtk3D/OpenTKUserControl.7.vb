@@ -142,9 +142,9 @@ Partial Public Class OpenTKUserControl
 #Region "public methods for model"
 
     Public Sub ChangeFacetColor(facetIndex As Integer, newColor As Color)
-        ' Facets up to LastFacetIndex live in the GPU buffer; higher indexes exist only in the
+        ' Facets below LastFacetIndex live in the GPU buffer; the others exist only in the
         ' _triangleVertices side list.
-        If facetIndex <= LastFacetIndex Then
+        If facetIndex < LastFacetIndex Then
             ' Buffer-side indexes that are not triangles are left unchanged, but the control is
             ' still invalidated.
             If IsTriangleIndex(facetIndex) Then
@@ -155,10 +155,6 @@ Partial Public Class OpenTKUserControl
                 ' buffer is bound to ArrayBuffer.
                 GL.GetBufferSubData(BufferTarget.ArrayBuffer, New IntPtr(startFacetVertex * 32), New IntPtr(96), facetVertexArray)
 
-                ' The original colour is saved from the first vertex before any vertex is
-                ' overwritten, so it can be put back later.
-                StoreOriginalColor(facetVertexArray(0), facetIndex, 3)
-
                 'Changing point color
                 For i As Integer = 0 To facetVertexArray.Length - 1
                     ApplyHighlightColor(facetVertexArray(i), newColor)
@@ -168,8 +164,6 @@ Partial Public Class OpenTKUserControl
         Else
             ' An index found in neither place is silently ignored.
             If _triangleVertices IsNot Nothing AndAlso _triangleVertices.ContainsKey(facetIndex) Then
-                StoreOriginalColor(_triangleVertices(facetIndex)(0), facetIndex, 3)
-
                 For i As Integer = 0 To 2
                     ApplyHighlightColor(_triangleVertices(facetIndex)(i), newColor)
                 Next
@@ -248,7 +242,7 @@ Partial Public Class OpenTKUserControl
             Dim pointsKeys As List(Of Integer) = New List(Of Integer)(PointVertices.Keys)
             Dim pointsKeysCount As Integer = pointsKeys.Count - 1
             For i As Integer = 0 To pointsKeysCount
-                ApplyHighlightColor(PointVertices(i), newColor)
+                ApplyHighlightColor(PointVertices(pointsKeys(i)), newColor)
             Next
         End If
         Invalidate()

@@ -106,9 +106,9 @@ Namespace Ogtk3D
                     Dim pntindex(2) As Integer
                     Dim points(2) As Vector3
 
-                    ' Indices up to LastFacetIndex live in the GPU vertex buffer; higher ones are
+                    ' Indices below LastFacetIndex live in the GPU vertex buffer; the others are
                     ' looked up in the point, line and triangle dictionaries.
-                    If priitemid <= LastFacetIndex Then
+                    If priitemid < LastFacetIndex Then
                         FillPrimitiveFromBuffer(priitemid, points, pntindex)
                     Else
                         FillPrimitiveFromCache(priitemid, points, pntindex)
@@ -224,7 +224,7 @@ Namespace Ogtk3D
                     ' about half opacity.
                     highlightColor = Color.FromArgb(128, highlightColor)
                 End If
-                If (index <= LastFacetIndex) Then
+                If (index < LastFacetIndex) Then
                     If (IsTriangleIndex(index)) Then
                         Dim idx As Integer = GetTriangleIndex(index)
                         Dim buff(2) As Vertex
@@ -280,7 +280,7 @@ Namespace Ogtk3D
             If (_selection.ContainsKey(index)) Then
                 Dim originalColor As Color = _selection.Item(index)
 
-                If (index <= LastFacetIndex) Then
+                If (index < LastFacetIndex) Then
                     If (IsTriangleIndex(index)) Then
                         Dim idx As Integer = GetTriangleIndex(index)
                         Dim buff(2) As Vertex
@@ -344,18 +344,17 @@ Namespace Ogtk3D
             Invalidate()
         End Sub
 
+        ''' <summary>
+        ''' Deletes the vertex buffer and the element buffer that BindData made; 0 marks them gone.
+        ''' </summary>
         Private Sub DeleteGpuBuffers()
             If _vboHandle > 0 Then
                 GL.DeleteBuffer(_vboHandle)
+                _vboHandle = 0
             End If
-            If _lineBufferId > 0 Then
-                GL.DeleteBuffer(_lineBufferId)
-            End If
-            If _indexBufferHandle > 0 Then
-                GL.DeleteBuffer(_indexBufferHandle)
-            End If
-            If _normalBufferHandle > 0 Then
-                GL.DeleteBuffer(_normalBufferHandle)
+            If _colorBufferHandle > 0 Then
+                GL.DeleteBuffer(_colorBufferHandle)
+                _colorBufferHandle = 0
             End If
         End Sub
 

@@ -477,14 +477,14 @@ Public Structure Vertex
         ' was. Components are scaled by 255 from a 0-to-1 range. A one- or two-element array
         ' changes nothing.
         If displayColor.Length = 4 Then
-            Me.m_ColorA = CByte(CInt(System.Math.Round(displayColor(3) * 255)) Mod 255)
+            Me.m_ColorA = CByte(CInt(System.Math.Round(displayColor(3) * 255)))
         End If
         If displayColor Is Nothing OrElse displayColor.Length < 3 Then Exit Sub
-        Dim R As Byte = CByte(CInt(System.Math.Round(displayColor(0) * 255)) Mod 255)
+        Dim R As Byte = CByte(CInt(System.Math.Round(displayColor(0) * 255)))
         Me.m_ColorR = R
-        Dim G As Byte = CByte(CInt(System.Math.Round(displayColor(1) * 255)) Mod 255)
+        Dim G As Byte = CByte(CInt(System.Math.Round(displayColor(1) * 255)))
         Me.m_ColorG = G
-        Dim B As Byte = CByte(CInt(System.Math.Round(displayColor(2) * 255)) Mod 255)
+        Dim B As Byte = CByte(CInt(System.Math.Round(displayColor(2) * 255)))
         Me.m_ColorB = B
     End Sub
 
@@ -496,14 +496,14 @@ Public Structure Vertex
         If displayColor Is Nothing Then Exit Sub
         ' Alpha changes only for exactly four elements; one or two elements change nothing.
         If displayColor.Length = 4 Then
-            Me.m_ColorA = CByte(displayColor(3) Mod 255)
+            Me.m_ColorA = displayColor(3)
         End If
         If displayColor Is Nothing OrElse displayColor.Length < 3 Then Exit Sub
-        Dim R As Byte = CByte((displayColor(0)) Mod 255)
+        Dim R As Byte = displayColor(0)
         Me.m_ColorR = R
-        Dim G As Byte = CByte((displayColor(1)) Mod 255)
+        Dim G As Byte = displayColor(1)
         Me.m_ColorG = G
-        Dim B As Byte = CByte((displayColor(2)) Mod 255)
+        Dim B As Byte = displayColor(2)
         Me.m_ColorB = B
     End Sub
 

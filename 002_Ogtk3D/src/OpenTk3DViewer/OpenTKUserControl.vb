@@ -52,8 +52,8 @@ Partial Public Class OpenTKUserControl
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub ClearData()
-        ' Clears the history, the access lists and the GPU buffers. The layout counts keep their
-        ' values.
+        ' Clears the history, the access lists, the GPU buffers and the layout counts, so nothing
+        ' is drawn afterwards.
         Call ResetHighlights()
 
         'Delete old history
@@ -65,6 +65,11 @@ Partial Public Class OpenTKUserControl
         _triangleVertices = New Dictionary(Of Integer, Vertex())
 
         Call DeleteGpuBuffers()
+        FacetCount = 0
+        EdgeCount = 0
+        PointCount = 0
+        LastFacetIndex = 0
+        Invalidate()
     End Sub
 
 #End Region
@@ -115,12 +120,12 @@ Partial Public Class OpenTKUserControl
             Exit Sub
         End If
 
-        Dim facetAccessArray(FacetCount \ 3 - 1) As Vertex
+        Dim facetAccessArray(FacetCount - 1) As Vertex
 
-        ' Reads FacetCount \ 3 vertices from byte ColorLoopStart * 32 of the buffer bound to
-        ' ArrayBuffer. Example: ColorLoopStart 1 and FacetCount 9 read 3 vertices (96 bytes) from
-        ' byte 32. A FacetCount below 3 gives an empty array.
-        Call GL.GetBufferSubData(Of Vertex)(BufferTarget.ArrayBuffer, New IntPtr(ColorLoopStart * 32), New IntPtr((FacetCount \ 3) * 32), facetAccessArray)
+        ' Reads the FacetCount facet vertices from byte ColorLoopStart * 32 of the buffer bound to
+        ' ArrayBuffer. Example: ColorLoopStart 1 and FacetCount 9 read 9 vertices (288 bytes) from
+        ' byte 32.
+        Call GL.GetBufferSubData(Of Vertex)(BufferTarget.ArrayBuffer, New IntPtr(ColorLoopStart * 32), New IntPtr(FacetCount * 32), facetAccessArray)
 
         For facetIndex As Integer = 0 To facetAccessArray.Length - 1
             ' Positions are matched by exact component equality, so a position off by rounding
@@ -130,7 +135,7 @@ Partial Public Class OpenTKUserControl
             End If
         Next
 
-        Call GL.BufferSubData(Of Vertex)(BufferTarget.ArrayBuffer, New IntPtr(ColorLoopStart * 32), New IntPtr((FacetCount \ 3) * 32), facetAccessArray)
+        Call GL.BufferSubData(Of Vertex)(BufferTarget.ArrayBuffer, New IntPtr(ColorLoopStart * 32), New IntPtr(FacetCount * 32), facetAccessArray)
     End Sub
 
     ''' <summary>
@@ -326,7 +331,8 @@ Partial Public Class OpenTKUserControl
         End If
         '-------------------------------------------------------------------------
 
-        LastFacetIndex = iCtr
+        ' The ids run from 0 to one below this.
+        LastFacetIndex = facetNormalRelativeIndex
 
         Try
             Call BindData(vertexDataArray, pColRelInd)
@@ -394,23 +400,26 @@ Partial Public Class OpenTKUserControl
 
                     ColorLoopStart = 1
                     FacetCount = 0
+                    FacetStartIndex = dataCount
 
                     '#######################################################
                     'facets
 
+                    ' The reserved slots of each kind are appended whether or not that kind is
+                    ' drawn, so the ids of the kinds after it stay where the id helpers expect.
                     If drawFacets Then
                         Call AppendFlatPolygons(data, vertexBuffer, indexBuffer, dataCount, numberCount, fColor)
-
-                        If FacetCount2 > 0 Then
-                            Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, FacetCount2, 3)
-                        End If
+                    End If
+                    If FacetCount2 > 0 Then
+                        Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, FacetCount2, 3)
                     End If
                     '#######################################################
 
                     '#######################################################
                     'edges
 
-                    EdgeStart = 0
+                    EdgeStart = vertexBuffer.Count
+                    EdgeEndIndex = dataCount
                     EdgeCount = 0
 
                     ' Only exactly 360 keeps every edge here; any other value, including 400, goes
@@ -419,35 +428,30 @@ Partial Public Class OpenTKUserControl
                     If featureAngleInDeg = 360.0F Then
                         If drawEdges = True Then
                             Call BuildEdgeBuffers(data, vertexBuffer, indexBuffer, dataCount, numberCount, eColor)
-
-                            If EdgeCount2 > 0 Then
-                                Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, EdgeCount2, 2)
-                            End If
                         End If
                     Else
                         If drawEdges = True Then
                             ' Degrees to radians: 30 gives about 0.5236.
                             Call BuildCreaseEdgeMesh(data, vertexBuffer, indexBuffer, dataCount, numberCount, eColor, CType((featureAngleInDeg / 180.0F) * Math.PI, Single))
-
-                            If EdgeCount2 > 0 Then
-                                Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, EdgeCount2, 2)
-                            End If
                         End If
+                    End If
+                    If EdgeCount2 > 0 Then
+                        Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, EdgeCount2, 2)
                     End If
                     '#######################################################
 
                     '#######################################################
                     'points
 
-                    PointStart = 0
+                    PointStart = vertexBuffer.Count
+                    TriangleEndIndex = dataCount
                     PointCount = 0
 
                     If drawPoints Then
                         Call BuildTriangleBuffers(data, vertexBuffer, indexBuffer, dataCount, numberCount, pColor)
-
-                        If PointCount2 > 0 Then
-                            Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, PointCount2, 1)
-                        End If
+                    End If
+                    If PointCount2 > 0 Then
+                        Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, PointCount2, 1)
                     End If
                     '#######################################################
                     LastFacetIndex = numberCount
@@ -501,8 +505,9 @@ Partial Public Class OpenTKUserControl
                 facetIndex = 0
                 edgeIndex = 0
                 pointIndex = 0
-                ' iCtr numbers triangles, edges and points in the order met. A triangle's three
-                ' vertices share one id.
+                ' iCtr numbers triangles, edges and points in the order met, and each item is
+                ' stored under its id, which its pick colour encodes. A triangle's three vertices
+                ' share one id. Kinds not drawn are left out.
                 iCtr = 0
 
                 'Access lists for the dynamic buffer mode.
@@ -519,42 +524,44 @@ Partial Public Class OpenTKUserControl
                             ' ImportData, so for the same winding this normal points the opposite
                             ' way.
                             normal = Vector3.Cross(dataArray(2) - dataArray(0), dataArray(1) - dataArray(0)).Normalized()
-                            _triangleVertices.Add(facetIndex, New Vertex() {New Vertex(dataArray(0), normal, fColor, iCtr), New Vertex(dataArray(1), normal, fColor, iCtr), New Vertex(dataArray(2), normal, fColor, iCtr)})
+                            If drawFacets Then
+                                _triangleVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, fColor, iCtr), New Vertex(dataArray(1), normal, fColor, iCtr), New Vertex(dataArray(2), normal, fColor, iCtr)})
+                                iCtr += 1
+                            End If
                             facetIndex += 1
-                            iCtr += 1
                         End If
 
                         ' The keys are the OrderEndpoints result, not the raw pair. An edge counts
                         ' as shared only when both faces yield the same pair.
                         Dim linePositions = OrderEndpoints(New Vector3() {dataArray(0), dataArray(1)})
 
-                        If TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) Then
-                            _lineVertices.Add(edgeIndex, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(1), normal, eColor, iCtr)})
+                        If TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) AndAlso drawEdges Then
+                            _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(1), normal, eColor, iCtr)})
                             edgeIndex += 1
                             iCtr += 1
                         End If
 
                         linePositions = OrderEndpoints(New Vector3() {dataArray(0), dataArray(2)})
 
-                        If TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) Then
-                            _lineVertices.Add(edgeIndex, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
+                        If TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) AndAlso drawEdges Then
+                            _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
                             edgeIndex += 1
                             iCtr += 1
                         End If
 
                         linePositions = OrderEndpoints(New Vector3() {dataArray(1), dataArray(2)})
 
-                        If TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) Then
-                            _lineVertices.Add(edgeIndex, New Vertex() {New Vertex(dataArray(1), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
+                        If TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) AndAlso drawEdges Then
+                            _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(1), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
                             edgeIndex += 1
                             iCtr += 1
                         End If
 
                         For index = 0 To dataArray.Length - 1
                             ' Each distinct position gives one point, matched by exact equality.
-                            If Not helperDictionary.ContainsKey(dataArray(index)) Then
+                            If drawPoints AndAlso Not helperDictionary.ContainsKey(dataArray(index)) Then
                                 helperDictionary.Add(dataArray(index), True)
-                                PointVertices.Add(pointIndex, New Vertex(dataArray(index), normal, pColor, iCtr))
+                                PointVertices.Add(iCtr, New Vertex(dataArray(index), normal, pColor, iCtr))
                                 pointIndex += 1
                                 iCtr += 1
                             End If
@@ -564,9 +571,11 @@ Partial Public Class OpenTKUserControl
                     For Each dataArray In data
                         If dataArray.Length = 3 Then
                             normal = Vector3.Cross(dataArray(2) - dataArray(0), dataArray(1) - dataArray(0)).Normalized()
-                            _triangleVertices.Add(facetIndex, New Vertex() {New Vertex(dataArray(0), normal, fColor, iCtr), New Vertex(dataArray(1), normal, fColor, iCtr), New Vertex(dataArray(2), normal, fColor, iCtr)})
+                            If drawFacets Then
+                                _triangleVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, fColor, iCtr), New Vertex(dataArray(1), normal, fColor, iCtr), New Vertex(dataArray(2), normal, fColor, iCtr)})
+                                iCtr += 1
+                            End If
                             facetIndex += 1
-                            iCtr += 1
                         End If
 
                         Dim linePositions = OrderEndpoints(New Vector3() {dataArray(0), dataArray(1)})
@@ -578,8 +587,8 @@ Partial Public Class OpenTKUserControl
                         If Not TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) Then
                             edgeNormals = triangleNormalDictionary(linePositions(0))(linePositions(1))
 
-                            If Vector3.CalculateAngle(edgeNormals(0), edgeNormals(1)) >= featureAngleInRad Then
-                                _lineVertices.Add(edgeIndex, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(1), normal, eColor, iCtr)})
+                            If Vector3.CalculateAngle(edgeNormals(0), edgeNormals(1)) >= featureAngleInRad AndAlso drawEdges Then
+                                _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(1), normal, eColor, iCtr)})
                                 edgeIndex += 1
                                 iCtr += 1
                             End If
@@ -590,8 +599,8 @@ Partial Public Class OpenTKUserControl
                         If Not TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) Then
                             edgeNormals = triangleNormalDictionary(linePositions(0))(linePositions(1))
 
-                            If Vector3.CalculateAngle(edgeNormals(0), edgeNormals(1)) >= featureAngleInRad Then
-                                _lineVertices.Add(edgeIndex, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
+                            If Vector3.CalculateAngle(edgeNormals(0), edgeNormals(1)) >= featureAngleInRad AndAlso drawEdges Then
+                                _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
                                 edgeIndex += 1
                                 iCtr += 1
                             End If
@@ -602,17 +611,17 @@ Partial Public Class OpenTKUserControl
                         If Not TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) Then
                             edgeNormals = triangleNormalDictionary(linePositions(0))(linePositions(1))
 
-                            If Vector3.CalculateAngle(edgeNormals(0), edgeNormals(1)) >= featureAngleInRad Then
-                                _lineVertices.Add(edgeIndex, New Vertex() {New Vertex(dataArray(1), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
+                            If Vector3.CalculateAngle(edgeNormals(0), edgeNormals(1)) >= featureAngleInRad AndAlso drawEdges Then
+                                _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(1), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
                                 edgeIndex += 1
                                 iCtr += 1
                             End If
                         End If
 
                         For index = 0 To dataArray.Length - 1
-                            If Not helperDictionary.ContainsKey(dataArray(index)) Then
+                            If drawPoints AndAlso Not helperDictionary.ContainsKey(dataArray(index)) Then
                                 helperDictionary.Add(dataArray(index), True)
-                                PointVertices.Add(pointIndex, New Vertex(dataArray(index), normal, pColor, iCtr))
+                                PointVertices.Add(iCtr, New Vertex(dataArray(index), normal, pColor, iCtr))
                                 pointIndex += 1
                                 iCtr += 1
                             End If
