@@ -136,6 +136,9 @@ Namespace Bootstrap
             ' The earlier blend state is restored after drawing. Texture2D and the binding are
             ' always reset.
             Dim wasBlendDisabled As Boolean = Not GL.IsEnabled(EnableCap.Blend)
+            ' The label faces the viewer whatever the cull mode, which is restored afterwards too.
+            Dim wasCulling As Boolean = GL.IsEnabled(EnableCap.CullFace)
+            GL.Disable(EnableCap.CullFace)
             GL.Enable(EnableCap.Blend)
             ' Texels that are fully zero, as left by Clear, leave the background unchanged.
             GL.BlendFunc(BlendingFactorSrc.One, BlendingFactorDest.OneMinusSrcAlpha)
@@ -155,6 +158,7 @@ Namespace Bootstrap
             If wasBlendDisabled Then
                 GL.Disable(EnableCap.Blend)
             End If
+            If wasCulling Then GL.Enable(EnableCap.CullFace)
             GL.Disable(EnableCap.Texture2D)
             GL.BindTexture(TextureTarget.Texture2D, 0)
         End Sub

@@ -647,9 +647,10 @@ Partial Public Class OpenTKUserControl
     End Function
 
     Private Sub HandleOwnerDisposed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Disposed
-        ' GL shaders and programs are released when this control is disposed, not when the GL view
-        ' is.
+        ' GL shaders, programs and buffers are released when this control is disposed, not when
+        ' the GL view is.
         DeleteShadersAndPrograms()
+        DeleteGpuBuffers()
     End Sub
 
 #End Region

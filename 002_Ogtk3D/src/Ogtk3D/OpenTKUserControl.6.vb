@@ -558,6 +558,9 @@ Partial Public Class OpenTKUserControl
             Dim farClipBorder As Single = -_camera.FarPlane + 0.01F
 
             ResetStatics()
+            ' The background is drawn whatever the cull mode, which PopAttrib restores.
+            GL.PushAttrib(AttribMask.EnableBit)
+            GL.Disable(EnableCap.CullFace)
             ' Depth testing is off while the frame is drawn and is turned back on before normal
             ' rendering resumes.
             GL.Disable(EnableCap.DepthTest)
@@ -567,6 +570,7 @@ Partial Public Class OpenTKUserControl
             ResetStatics()
             RestoreMatrices()
             GL.Enable(EnableCap.DepthTest)
+            GL.PopAttrib()
             ResetStatics()
         End If
     End Sub

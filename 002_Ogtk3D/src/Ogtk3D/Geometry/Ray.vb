@@ -83,8 +83,9 @@ Namespace Ogtk3D.Geometry
             End Get
             Set(ByVal value As Vector3)
                 pointOneVar = value
-                ' EndPoint is kept and the direction is recomputed towards it.
+                ' EndPoint is kept and the direction and length are recomputed towards it.
                 rayVar = pointTwoVar - pointOneVar
+                lengthVar = rayVar.Length
                 rayVar.Normalize()
             End Set
         End Property
@@ -99,8 +100,9 @@ Namespace Ogtk3D.Geometry
             End Get
             Set(ByVal value As Vector3)
                 pointTwoVar = value
-                ' StartPoint is kept and the direction is recomputed from it.
+                ' StartPoint is kept and the direction and length are recomputed from it.
                 rayVar = pointTwoVar - pointOneVar
+                lengthVar = rayVar.Length
                 rayVar.Normalize()
             End Set
         End Property
@@ -117,8 +119,9 @@ Namespace Ogtk3D.Geometry
                 rayVar = value
                 rayVar.Normalize()
                 ' EndPoint becomes the point one unit along the new direction, so the two points
-                ' still give Direction.
+                ' still give Direction and the length.
                 pointTwoVar = pointOneVar + rayVar
+                lengthVar = rayVar.Length
             End Set
         End Property
 
