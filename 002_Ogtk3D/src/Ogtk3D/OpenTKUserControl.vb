@@ -87,9 +87,6 @@ Partial Public Class OpenTKUserControl
     ''' OpenGL never hands out buffer name 0, so 0 here means no buffer has been generated yet.
     ''' </summary>
     Private _vboHandle As UInteger = 0UI
-    Private _lineBufferId As UInteger = 0UI
-    Private _indexBufferHandle As UInteger = 0UI
-    Private _normalBufferHandle As UInteger = 0UI
     Private _colorBufferHandle As UInteger = 0UI
     Private _glContextHandle As IntPtr = New IntPtr(0)
     Private _deviceContextHandle As IntPtr = New IntPtr(0)

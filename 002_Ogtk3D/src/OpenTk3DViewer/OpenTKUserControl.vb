@@ -495,16 +495,10 @@ Partial Public Class OpenTKUserControl
 
                 Dim helperDictionary As Dictionary(Of Vector3, Boolean) = New Dictionary(Of Vector3, Boolean)()
 
-                Dim facetIndex As Integer
-                Dim edgeIndex As Integer
-                Dim pointIndex As Integer
                 Dim iCtr As Integer
 
                 Dim edgeNormals As List(Of Vector3)
 
-                facetIndex = 0
-                edgeIndex = 0
-                pointIndex = 0
                 ' iCtr numbers triangles, edges and points in the order met, and each item is
                 ' stored under its id, which its pick colour encodes. A triangle's three vertices
                 ' share one id. Kinds not drawn are left out.
@@ -528,7 +522,6 @@ Partial Public Class OpenTKUserControl
                                 _triangleVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, fColor, iCtr), New Vertex(dataArray(1), normal, fColor, iCtr), New Vertex(dataArray(2), normal, fColor, iCtr)})
                                 iCtr += 1
                             End If
-                            facetIndex += 1
                         End If
 
                         ' The keys are the OrderEndpoints result, not the raw pair. An edge counts
@@ -537,7 +530,6 @@ Partial Public Class OpenTKUserControl
 
                         If TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) AndAlso drawEdges Then
                             _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(1), normal, eColor, iCtr)})
-                            edgeIndex += 1
                             iCtr += 1
                         End If
 
@@ -545,7 +537,6 @@ Partial Public Class OpenTKUserControl
 
                         If TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) AndAlso drawEdges Then
                             _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
-                            edgeIndex += 1
                             iCtr += 1
                         End If
 
@@ -553,7 +544,6 @@ Partial Public Class OpenTKUserControl
 
                         If TryRegisterEdgeFace(triangleNormalDictionary, linePositions(0), linePositions(1), normal) AndAlso drawEdges Then
                             _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(1), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
-                            edgeIndex += 1
                             iCtr += 1
                         End If
 
@@ -562,7 +552,6 @@ Partial Public Class OpenTKUserControl
                             If drawPoints AndAlso Not helperDictionary.ContainsKey(dataArray(index)) Then
                                 helperDictionary.Add(dataArray(index), True)
                                 PointVertices.Add(iCtr, New Vertex(dataArray(index), normal, pColor, iCtr))
-                                pointIndex += 1
                                 iCtr += 1
                             End If
                         Next
@@ -575,7 +564,6 @@ Partial Public Class OpenTKUserControl
                                 _triangleVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, fColor, iCtr), New Vertex(dataArray(1), normal, fColor, iCtr), New Vertex(dataArray(2), normal, fColor, iCtr)})
                                 iCtr += 1
                             End If
-                            facetIndex += 1
                         End If
 
                         Dim linePositions = OrderEndpoints(New Vector3() {dataArray(0), dataArray(1)})
@@ -589,7 +577,6 @@ Partial Public Class OpenTKUserControl
 
                             If Vector3.CalculateAngle(edgeNormals(0), edgeNormals(1)) >= featureAngleInRad AndAlso drawEdges Then
                                 _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(1), normal, eColor, iCtr)})
-                                edgeIndex += 1
                                 iCtr += 1
                             End If
                         End If
@@ -601,7 +588,6 @@ Partial Public Class OpenTKUserControl
 
                             If Vector3.CalculateAngle(edgeNormals(0), edgeNormals(1)) >= featureAngleInRad AndAlso drawEdges Then
                                 _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(0), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
-                                edgeIndex += 1
                                 iCtr += 1
                             End If
                         End If
@@ -613,7 +599,6 @@ Partial Public Class OpenTKUserControl
 
                             If Vector3.CalculateAngle(edgeNormals(0), edgeNormals(1)) >= featureAngleInRad AndAlso drawEdges Then
                                 _lineVertices.Add(iCtr, New Vertex() {New Vertex(dataArray(1), normal, eColor, iCtr), New Vertex(dataArray(2), normal, eColor, iCtr)})
-                                edgeIndex += 1
                                 iCtr += 1
                             End If
                         End If
@@ -622,7 +607,6 @@ Partial Public Class OpenTKUserControl
                             If drawPoints AndAlso Not helperDictionary.ContainsKey(dataArray(index)) Then
                                 helperDictionary.Add(dataArray(index), True)
                                 PointVertices.Add(iCtr, New Vertex(dataArray(index), normal, pColor, iCtr))
-                                pointIndex += 1
                                 iCtr += 1
                             End If
                         Next
