@@ -64,9 +64,6 @@ Partial Public Class IBFData
                 If P.Length = 2 Then
                     Dim t1 As New LinearSegment(P(0), P(1))
                     Return t1.Func(t)
-                ElseIf P.Length = 3 Then
-                    ' With exactly three points the middle point is returned whatever t is.
-                    Return P(1)
                 Else
                     x = BuildSegments(P)
                     s = P.Length - 3
@@ -75,11 +72,11 @@ Partial Public Class IBFData
                     ' Shallow copy; the segments themselves are shared, but the loop only reads
                     ' them and reassigns x1.
                     x1 = DirectCast(x.Clone(), LinearSegment())
-                    ' Each pass samples the first Length-1 segments at t and joins those samples
-                    ' into the next, shorter segment list.
+                    ' Each pass samples every segment at t and joins those samples into the next
+                    ' list, one segment shorter, down to one.
                     For i = 0 To s
-                        Dim t1(x1.Length - 2) As OpenTK.Vector3
-                        For j = 0 To x1.Length - 2
+                        Dim t1(x1.Length - 1) As OpenTK.Vector3
+                        For j = 0 To x1.Length - 1
                             t1(j) = x1(j).Func(t)
                         Next
                         x1 = BuildSegments(t1)
@@ -94,8 +91,6 @@ Partial Public Class IBFData
                 If P.Count = 2 Then
                     Dim t1 As New LinearSegment(P(0), P(1))
                     Return t1.Func(t)
-                ElseIf P.Count = 3 Then
-                    Return P(1)
                 Else
                     x = BuildSegments(P)
                     s = P.Count - 3
@@ -103,8 +98,8 @@ Partial Public Class IBFData
                     Dim x1 As LinearSegment()
                     x1 = DirectCast(x.Clone(), LinearSegment())
                     For i = 0 To s
-                        Dim t1(x1.Length - 2) As OpenTK.Vector3
-                        For j = 0 To x1.Length - 2
+                        Dim t1(x1.Length - 1) As OpenTK.Vector3
+                        For j = 0 To x1.Length - 1
                             t1(j) = x1(j).Func(t)
                         Next
                         x1 = BuildSegments(t1)

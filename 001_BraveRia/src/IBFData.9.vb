@@ -122,7 +122,9 @@ Partial Public Class IBFData
                     If vdic.ContainsKey(ep) = False Then Pva(ia)(Pva(ia).Count - 1) = ep
                 End If
 
-                For ib = 0 To Pva(ia).Count - 1
+                ' The row's two ends are added before and after this loop, so only its inner points
+                ' are sampled here and each row holds Count indices, the stride the faces use.
+                For ib = 1 To Pva(ia).Count - 2
                     tu = 1.0F / (Pva(ia).Count - 1) * ib
                     toolp = BSplineEvaluator.Evaluate(Pva(ia), tu)
                     If vdic.ContainsKey(toolp) = False Then

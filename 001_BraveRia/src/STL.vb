@@ -86,11 +86,11 @@ Partial Public Class STL
                     End If
                 Next
             Else
-                ' Here the normal field is filled from data(a)(0), not from a stored normal.
+                ' Here the normal field takes the stored normal at index 3, or zero without one.
                 For a = 0 To data.Length - 1
                     If data(a).Length > 2 Then
                         f.Write(facet, 0, facet.Length)
-                        With data(a)(0)
+                        With If(data(a).Length > 3, data(a)(3), Vector3.Zero)
                             x = SingleConvert(.X)
                             y = SingleConvert(.Y)
                             z = SingleConvert(.Z)
@@ -172,7 +172,8 @@ Partial Public Class STL
             f.Write(s, 0, s.Length)
             Dim count(3) As Byte
             ' The Int32 facet count follows the header, so the first record starts at byte 84.
-            count = BitConverter.GetBytes(data.Length)
+            ' It counts the records written: facets with fewer than three entries are skipped.
+            count = BitConverter.GetBytes(data.Count(Function(d) d.Length > 2))
             f.Write(count, 0, 4)
             If calculateNormal Then
                 For b = 0 To data.Length - 1
@@ -203,13 +204,14 @@ Partial Public Class STL
             Else
                 For b = 0 To data.Length - 1
                     If data(b).Length > 2 Then
-                        ' Without calculation the normal slot takes the first vertex's
-                        ' coordinates.
-                        byte4 = BitConverter.GetBytes(data(b)(0).X)
+                        ' Without calculation the normal slot takes the stored normal at
+                        ' index 3, or zero without one.
+                        Dim n As Vector3 = If(data(b).Length > 3, data(b)(3), Vector3.Zero)
+                        byte4 = BitConverter.GetBytes(n.X)
                         f.Write(byte4, 0, 4)
-                        byte4 = BitConverter.GetBytes(data(b)(0).Y)
+                        byte4 = BitConverter.GetBytes(n.Y)
                         f.Write(byte4, 0, 4)
-                        byte4 = BitConverter.GetBytes(data(b)(0).Z)
+                        byte4 = BitConverter.GetBytes(n.Z)
                         f.Write(byte4, 0, 4)
                         For v = 0 To 2
                             byte4 = BitConverter.GetBytes(data(b)(v).X)

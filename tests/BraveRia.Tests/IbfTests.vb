@@ -125,4 +125,28 @@ Public Class IbfTests
         Assert.True(locations.Count > 6)
         Assert.All(d.Facets.SelectMany(Function(f) f), Sub(i) Assert.InRange(i, 0, locations.Count - 1))
     End Sub
+
+    <Fact>
+    Sub NurbPatchesTessellateAlongTheirCurves()
+        ' n by n control points on a grid, the inner ones raised to z = 2, without subdivision.
+        For Each n In {3, 4}
+            Dim locations As New List(Of Vector3)
+            For v = 0 To n - 1
+                For u = 0 To n - 1
+                    locations.Add(New Vector3(u, v, If(u Mod (n - 1) = 0 OrElse v Mod (n - 1) = 0, 0, 2)))
+                Next
+            Next
+            Dim body As New IBFData
+            body.Nurbs.Add(New IBFData.NurbSurface(n, n, Enumerable.Range(0, n * n).ToArray(), 0))
+            Dim d = Display(body, locations)
+            Assert.Equal(2 * (n - 1) * (n - 1), d.Facets.Count)
+            Dim facets = d.Facets.Select(Function(f) f.Select(Function(i) locations(i)).ToArray()).ToList()
+            Assert.All(facets, Sub(c) Assert.True(Vector3.Cross(c(1) - c(0), c(2) - c(0)).Length > 0.1))
+            Dim used = facets.SelectMany(Function(c) c).ToList()
+            ' The curves run from their first to their last control point, and the raised ones
+            ' bulge to the Bezier height: 1 for three points, 4/3 for four.
+            Assert.Equal({0F, 0F, n - 1.0F, n - 1.0F}, {used.Min(Function(p) p.X), used.Min(Function(p) p.Y), used.Max(Function(p) p.X), used.Max(Function(p) p.Y)})
+            Assert.Equal(If(n = 3, 1, 4 / 3), used.Max(Function(p) p.Z), 4)
+        Next
+    End Sub
 End Class

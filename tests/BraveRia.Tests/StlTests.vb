@@ -94,6 +94,23 @@ Public Class StlTests
     End Sub
 
     <Fact>
+    Sub WritersWithoutCalculationKeepTheStoredNormalAndCountWrittenFacets()
+        Dim loaded = WriteBinary("b.stl")
+        loaded.ImportBehavior = STL.LoadBehavior.ImportNormal
+        ' A facet with its imported normal (0,0,7), one without a normal, one with two vertices.
+        Dim data = {loaded.ToVector3()(0), Triangles(1), New Vector3() {Triangles(0)(0), Triangles(0)(1)}}
+        For Each binary In {False, True}
+            Dim stl = NewStl(If(binary, "n-b.stl", "n-a.stl"))
+            If binary Then stl.WriteBinarySTL(data, False) Else stl.WriteAscSTL(data, False)
+            stl.ImportBehavior = STL.LoadBehavior.ImportNormal
+            Dim back = stl.ToVector3()
+            Assert.Equal(2, back.Length)
+            Assert.Equal({Triangles(0)(0), Triangles(0)(1), Triangles(0)(2), New Vector3(0, 0, 7)}, back(0))
+            Assert.Equal(Vector3.Zero, back(1)(3))
+        Next
+    End Sub
+
+    <Fact>
     Sub BoundingBoxBoundsTheModel()
         Dim stl = WriteBinary("b.stl")
         stl.LoadDataInfo = STL.DataInfo.CalcBoundingBox
