@@ -117,8 +117,10 @@ Public ReadOnly Property IsReady() As Boolean
     Public ReadOnly Property TotalEdges() As Integer
         Get
             Dim iLinesCount As Integer
-            ' Two indices per edge; an odd count drops the trailing index, so 7 gives 3.
+            ' Two indices per edge; an odd count drops the trailing index, so 7 gives 3. Each
+            ' entry in _lineVertices adds one more.
             iLinesCount = Me.EdgeCount \ 2
+            If _lineVertices IsNot Nothing Then iLinesCount += _lineVertices.Count
 
             Return iLinesCount
         End Get
@@ -145,13 +147,13 @@ Public ReadOnly Property IsReady() As Boolean
     <Category("Info"), Description("Next index to be used in the buffer assignment")>
     Friend ReadOnly Property NextBufferIndex() As Integer
         Get
-            ' The next free slot is LastFacetIndex plus the sizes of the point, line and triangle
-            ' lists, and a Nothing list counts as zero. E.g. 90 + 5 points + 2 lines + 0 triangles
-            ' = 97.
+            ' The next free slot is one past the largest key held in the point, line and triangle
+            ' lists, and at least LastFacetIndex, so no key still present is given again. A
+            ' Nothing or empty list adds nothing. E.g. LastFacetIndex 90 and keys 90 and 93 = 94.
             Dim iReturn As Integer = LastFacetIndex
-            If PointVertices IsNot Nothing Then iReturn += PointVertices.Count
-            If _lineVertices IsNot Nothing Then iReturn += _lineVertices.Count
-            If _triangleVertices IsNot Nothing Then iReturn += _triangleVertices.Count
+            If PointVertices IsNot Nothing AndAlso PointVertices.Count > 0 Then iReturn = Math.Max(iReturn, PointVertices.Keys.Max + 1)
+            If _lineVertices IsNot Nothing AndAlso _lineVertices.Count > 0 Then iReturn = Math.Max(iReturn, _lineVertices.Keys.Max + 1)
+            If _triangleVertices IsNot Nothing AndAlso _triangleVertices.Count > 0 Then iReturn = Math.Max(iReturn, _triangleVertices.Keys.Max + 1)
 
             Return iReturn
         End Get

@@ -138,9 +138,9 @@ Partial Public Class OpenTKUserControl
     Public Sub AddStaticLine(vertices As Vertex())
         If (vertices Is Nothing) OrElse (vertices.Length < 2) Then Exit Sub
 
-        ' Lines fill slots upward toward PointStart and are refused once fewer than three slots
+        ' Lines fill slots upward toward PointStart and are refused once fewer than two slots
         ' remain before it.
-        If (PointCount > 0) AndAlso (EdgeEndIndex > PointStart - 3) Then Exit Sub
+        If (PointCount > 0) AndAlso (EdgeEndIndex > PointStart - 2) Then Exit Sub
 
         Dim modifiedVBO_IBO_DataSpaceRangeOffsets = ReadIndexBuffer(EdgeEndIndex - BufferInitialized, 2)
         Dim modifiedVertices = ReadVertexBuffer(EdgeEndIndex, 2)
@@ -168,7 +168,7 @@ Partial Public Class OpenTKUserControl
         If (colors Is Nothing OrElse colors.Length = 0) Then Exit Sub
 
         ' Same room check as the Vertex overload, made before any vertices are built.
-        If (PointCount > 0) AndAlso (EdgeEndIndex > PointStart - 3) Then Exit Sub
+        If (PointCount > 0) AndAlso (EdgeEndIndex > PointStart - 2) Then Exit Sub
 
         Dim verts As Vertex() = New Vertex(1) {}
         Select Case colors.Length
@@ -185,7 +185,7 @@ Partial Public Class OpenTKUserControl
 
     Public Sub AddStaticLine(positions As Vector3(), color As Color)
         If positions Is Nothing OrElse positions.Length < 2 Then Exit Sub
-        If PointCount > 0 AndAlso EdgeEndIndex > PointStart - 3 Then Exit Sub
+        If PointCount > 0 AndAlso EdgeEndIndex > PointStart - 2 Then Exit Sub
 
         Dim verts As Vertex() = New Vertex(1) {}
         verts(0) = New Vertex(positions(0), color)
@@ -491,9 +491,17 @@ Partial Public Class OpenTKUserControl
                     modifiedRangeOffsets = ReadIndexBuffer(dsIndex - BufferInitialized, itmLength)
                     reMoldedVertices = ReadVertexBuffer(dsIndex, itmLength)
                     _history.Modification(index, itmLength, reMoldedVertices, modifiedRangeOffsets)
-                    ' Unlike the add methods, this writes the caller's vertices whole, ColorIndex
-                    ' bytes included, for the first itmLength entries.
-                    WriteVertexBuffer(dsIndex, itmLength, newVertices)
+                    ' As in the add methods, only position, normal and the ARGB colour are taken
+                    ' from the caller's vertices; the slot keeps its ColorIndex bytes (its pick id).
+                    For indx = 0 To itmLength - 1
+                        reMoldedVertices(indx).Position = newVertices(indx).Position
+                        reMoldedVertices(indx).Normal = newVertices(indx).Normal
+                        reMoldedVertices(indx).ColorA = newVertices(indx).ColorA
+                        reMoldedVertices(indx).ColorR = newVertices(indx).ColorR
+                        reMoldedVertices(indx).ColorG = newVertices(indx).ColorG
+                        reMoldedVertices(indx).ColorB = newVertices(indx).ColorB
+                    Next
+                    WriteVertexBuffer(dsIndex, itmLength, reMoldedVertices)
                 End If
             End If
 
