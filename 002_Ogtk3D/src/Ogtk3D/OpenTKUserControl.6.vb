@@ -491,15 +491,10 @@ Partial Public Class OpenTKUserControl
                     modifiedRangeOffsets = ReadIndexBuffer(dsIndex - BufferInitialized, itmLength)
                     reMoldedVertices = ReadVertexBuffer(dsIndex, itmLength)
                     _history.Modification(index, itmLength, reMoldedVertices, modifiedRangeOffsets)
-                    ' As in the add methods, only position, normal and the ARGB colour are taken
-                    ' from the caller's vertices; the slot keeps its ColorIndex bytes (its pick id).
+                    ' As in the add methods, position, normal and the ARGB colour come from the
+                    ' caller's vertices, and the index colour stays the item's own pick id.
                     For indx = 0 To itmLength - 1
-                        reMoldedVertices(indx).Position = newVertices(indx).Position
-                        reMoldedVertices(indx).Normal = newVertices(indx).Normal
-                        reMoldedVertices(indx).ColorA = newVertices(indx).ColorA
-                        reMoldedVertices(indx).ColorR = newVertices(indx).ColorR
-                        reMoldedVertices(indx).ColorG = newVertices(indx).ColorG
-                        reMoldedVertices(indx).ColorB = newVertices(indx).ColorB
+                        reMoldedVertices(indx) = New Vertex(newVertices(indx), newVertices(indx).Normal, index)
                     Next
                     WriteVertexBuffer(dsIndex, itmLength, reMoldedVertices)
                 End If
