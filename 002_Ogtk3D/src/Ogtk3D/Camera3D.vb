@@ -421,9 +421,9 @@ Public Class Camera3D
                 Exit Sub
         End Select
 
-        ' Take the target direction. The position keeps its distance from the world origin and
-        ' looks through it.
-        pCameraPos = -newDir * pCameraPos.Length
+        ' Take the target direction. The position keeps its distance from the orbit centre and
+        ' looks at it.
+        pCameraPos = pOrbitCenter - newDir * (pCameraPos - pOrbitCenter).Length
         pCameraForward = newDir
 
         ' Align pCameraUp with the target direction.
@@ -446,13 +446,18 @@ Public Class Camera3D
             RefreshViewportSize()
         End Set
     End Property
+    ''' <summary>
+    ''' The projection the camera draws with: the external one while UseExternalData is set.
+    ''' </summary>
     Public ReadOnly Property ProjectionMatrix() As Matrix4
         Get
+            If pUseExternalData Then Return pExternalProjectionMatrix
             Return pProjectionMatrix
         End Get
     End Property
     Public ReadOnly Property ModelViewMatrix() As Matrix4
         Get
+            If pUseExternalData Then Return pExternalViewMatrix
             Return pViewMatrix
         End Get
     End Property

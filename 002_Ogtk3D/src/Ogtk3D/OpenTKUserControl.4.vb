@@ -339,11 +339,11 @@ Partial Public Class OpenTKUserControl
         End If
 
         If (hasNormals) Then
-            ' This normalizes the stored field itself. The default (1, 1, 4) has length √18 ≈ 4.24
-            ' and becomes about (0.24, 0.24, 0.94); later calls leave it unchanged.
-            _cameraTarget.Normalize()
+            ' A normalized copy goes up and the stored field keeps what was set. The default
+            ' (1, 1, 4) has length √18 ≈ 4.24 and goes up as about (0.24, 0.24, 0.94).
+            Dim lightDirection As Vector3 = _cameraTarget.Normalized()
             If _lightDirUniform > 0 Then
-                GL.Uniform3(_lightDirUniform, _cameraTarget.X, _cameraTarget.Y, _cameraTarget.Z)
+                GL.Uniform3(_lightDirUniform, lightDirection.X, lightDirection.Y, lightDirection.Z)
             End If
 
             If _ambientUniform > 0 Then
@@ -373,13 +373,7 @@ Partial Public Class OpenTKUserControl
             AppLog.WriteLog(Bootstrap.EmbeddedStrings.ReadString(5753))
         End If
 
-        ' Below the threshold the custom sources are written into the base handle fields, so
-        ' _baseProgram ends up holding the custom program.
-        If _defaultScale > 3.2 Then
-            CompileShaderProgram(_customVertexShader, _customFragmentShader, _overlayVertexShader, _overlayFragmentShader, _overlayProgram)
-        Else
-            CompileShaderProgram(_customVertexShader, _customFragmentShader, _baseVertexShader, _baseFragmentShader, _baseProgram)
-        End If
+        CompileShaderProgram(_customVertexShader, _customFragmentShader, _overlayVertexShader, _overlayFragmentShader, _overlayProgram)
 
         If _isLogEnabled Then
             AppLog.WriteLog(Bootstrap.EmbeddedStrings.ReadString(5780))

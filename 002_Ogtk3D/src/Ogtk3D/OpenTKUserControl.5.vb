@@ -225,7 +225,7 @@ Partial Public Class OpenTKUserControl
 #Region "Points/Lines/Tris drawing"
 
     ''' <summary>
-    ''' Axes are drawn in both modes and regardless of the Show flags. forSelection switches points,
+    ''' Axes are drawn in the display pass only, regardless of the Show flags. forSelection switches points,
     ''' edges and faces between stored colours and key-derived index colours, and leaves out the
     ''' kinds whose HitTest flag is off.
     ''' </summary>
@@ -233,7 +233,7 @@ Partial Public Class OpenTKUserControl
 
         ResetStatics()
 
-        DrawAxes()
+        If Not forSelection Then DrawAxes()
 
         If Me.ShowPoints AndAlso (Not forSelection OrElse Me.HitTestPoints) Then
             DrawPoints(forSelection)

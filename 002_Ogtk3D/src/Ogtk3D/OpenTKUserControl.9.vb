@@ -55,8 +55,8 @@ Namespace Ogtk3D
             Dim viewport(3) As Integer
             GL.GetInteger(GetPName.Viewport, viewport)
             ' Window Y grows downward but GL reads from the bottom-left, so Y is flipped against
-            ' the viewport height: with a height of 600, mouse Y 10 reads row 590.
-            GL.ReadPixels(Of Byte)(x, viewport(3) - y, 1, 1, OpenTK.Graphics.OpenGL.PixelFormat.Rgb, OpenTK.Graphics.OpenGL.PixelType.UnsignedByte, data)
+            ' the viewport height: with a height of 600 (rows 0 to 599), mouse Y 10 reads row 589.
+            GL.ReadPixels(Of Byte)(x, viewport(3) - 1 - y, 1, 1, OpenTK.Graphics.OpenGL.PixelFormat.Rgb, OpenTK.Graphics.OpenGL.PixelType.UnsignedByte, data)
             Return data
         End Function
 
