@@ -85,10 +85,9 @@ Partial Public Class IBFData
 				End If
 
 
-				' OrElse short-circuits, so i1 > 34 is rejected before _indexCache(i1) is read.
-				' Key 0 is never added, so i1 = 0 passes this test and then fails on the
-				' dictionary read.
-				If (i1 < 0 OrElse i2 < 0 OrElse i1 > 34 OrElse i2 > _indexCache(i1).Length) Then
+				' OrElse short-circuits, so i1 outside 1 to 34 is rejected before _indexCache(i1) is
+				' read, and i2 must index the array.
+				If (i1 < 1 OrElse i2 < 0 OrElse i1 > 34 OrElse i2 >= _indexCache(i1).Length) Then
 					Throw New ArgumentOutOfRangeException
 				Else
 					Return _indexCache(i1)(i2)

@@ -36,9 +36,9 @@ Partial Public Class IBFData
                     Dim bCompatibleVectors As Boolean = True
                     Dim rowCount As Integer = Me.Data.Length
 
-                    For i As Integer = 0 To Me.Data.Length - 2
-                        If Me.Data(i).Length = rowCount Then
-                            bCompatibleVectors = True
+                    For i As Integer = 0 To Me.Data.Length - 1
+                        If Me.Data(i).Length <> rowCount Then
+                            bCompatibleVectors = False
                             Exit For
                         End If
                     Next i
@@ -56,7 +56,7 @@ Partial Public Class IBFData
 
                     Dim bNonRemovableKnotFound As Boolean = False
 
-                    If Not bCompatibleVectors OrElse bFlag Then
+                    If bCompatibleVectors Then
                         For i As Integer = 0 To Me.Data.Length - 1
                             If Me.Data(i)(i) = 1 Then
                                 bNonRemovableKnotFound = True
@@ -65,7 +65,7 @@ Partial Public Class IBFData
                         Next i
                     End If
 
-                    Return bCompatibleVectors And bFlag And bNonRemovableKnotFound
+                    Return bCompatibleVectors And bNonRemovableKnotFound
                 End Get
             End Property
 
@@ -128,8 +128,10 @@ Partial Public Class IBFData
                                         m(k, jixk) = m(k, j1)
                                         m(k, j1) = swap
                                     Next k
-                                    ' Exchanging two columns flips the sign of the determinant.
+                                    ' Exchanging two columns flips the sign of the determinant,
+                                    ' and the non-zero pivot ends the search.
                                     det = -det
+                                    nuller = False
                                 End If
 
                             Loop While nuller
@@ -228,7 +230,8 @@ Partial Public Class IBFData
             End Function
 
             Public Sub Invert()
-                Dim mtx()() As Single = CType(Me.Data.Clone(), Single()())
+                ' Each row is copied, so a decomposition that throws leaves Data as it was.
+                Dim mtx()() As Single = Me.Data.Select(Function(row) DirectCast(row.Clone(), Single())).ToArray()
 
                 Me.Data = Inverse(mtx)
             End Sub
@@ -384,7 +387,7 @@ Partial Public Class IBFData
                     Return Nothing
                 Else
                     For i = 0 To ftv.Length - 1
-                        If ftv(i) = 1 Then
+                        If ftv(i) <> 0 Then
                             For j = 0 To Me.Data.Length - 1
                                 neu(j) += Me.Data(i)(j) * ftv(i)
                             Next j

@@ -285,7 +285,7 @@ Partial Public Class IBFData
         If valueToAdjust < 4 * maxValue Then
             Return valueToAdjust - 3 * maxValue
         End If
-        Return valueToAdjust - 4 * maxValue - 4 * maxValue
+        Return valueToAdjust - 4 * maxValue
     End Function
 
 End Class

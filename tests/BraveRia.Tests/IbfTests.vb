@@ -124,6 +124,12 @@ Public Class IbfTests
         Assert.Equal(generated, d.Facets.SelectMany(Function(f) f))
         Assert.True(locations.Count > 6)
         Assert.All(d.Facets.SelectMany(Function(f) f), Sub(i) Assert.InRange(i, 0, locations.Count - 1))
+        ' A centre index from four times the location count on wraps back onto the locations.
+        Dim wrapped As New IBFData
+        wrapped.Cylinders.Add(New IBFData.Cylinder({24, 1, 2, 3, 4, 5}, False))
+        Dim sameLocations = locations.Take(6).ToList()
+        Assert.Equal(generated, Display(wrapped, sameLocations).Facets.SelectMany(Function(f) f))
+        Assert.Equal(locations, sameLocations)
     End Sub
 
     <Fact>
