@@ -332,6 +332,8 @@ Partial Public Class OBJ
                 ' InnerException.
                 Dim failure As New Exception(StringTable.ReadString(6627) & m_CurrentLine & StringTable.ReadString(1085), ex)
                 RaiseEvent LoadFailed(Me, failure)
+                ' A failed load raises only LoadFailed.
+                Return
             End Try
             sw.Stop()
             m_LoadTimeInMS = sw.Elapsed.TotalMilliseconds
@@ -397,7 +399,7 @@ Partial Public Class OBJ
     ''' Each optional ByRef array acts as a request and is replaced only when the caller passes a
     ''' non-Nothing array.
     ''' </summary>
-    Public Sub ToMesh(ByRef locations As Vector3(), ByRef facetIndices As Integer()(), Optional ByRef normals As Vector3() = Nothing, Optional ByRef facetNormals As Integer()() = Nothing, Optional ByRef textures As Vector2() = Nothing, Optional facetTextures As Integer()() = Nothing)
+    Public Sub ToMesh(ByRef locations As Vector3(), ByRef facetIndices As Integer()(), Optional ByRef normals As Vector3() = Nothing, Optional ByRef facetNormals As Integer()() = Nothing, Optional ByRef textures As Vector2() = Nothing, Optional ByRef facetTextures As Integer()() = Nothing)
         If m_Locations Is Nothing OrElse m_Polys Is Nothing OrElse m_Locations.Count = 0 OrElse m_Polys.Count = 0 Then
             LoadData()
             m_generateBoundingBox()
@@ -462,10 +464,10 @@ Partial Public Class OBJ
             c = Me.MaterialKD(k1.Key)
             If c.HasValue Then
                 ' Components are scaled to 0-255 and rounded with CInt's banker's rounding. For
-                ' example, 0.5 * 255 = 127.5 becomes 128.
-                b(0) = CByte(CInt(c.Value.X * 255) Mod 255)
-                b(1) = CByte(CInt(c.Value.Y * 255) Mod 255)
-                b(2) = CByte(CInt(c.Value.Z * 255) Mod 255)
+                ' example, 0.5 * 255 = 127.5 becomes 128, and 1.0 gives 255.
+                b(0) = CByte(CInt(c.Value.X * 255))
+                b(1) = CByte(CInt(c.Value.Y * 255))
+                b(2) = CByte(CInt(c.Value.Z * 255))
 
                 For Each k As Integer In k1.Value
                     For Each index As Integer In Me.m_Polys(k)
@@ -1066,6 +1068,8 @@ Partial Public Class OBJ
         m_MaterialFile = ""
         m_MaterialFileFound = False
         m_UseSmoothShading = False
+        ' The box of earlier data is dropped; BoundingBox builds it again.
+        m_MaxCoords = Nothing
     End Sub
 
 #End Region
@@ -1085,15 +1089,15 @@ Partial Public Class OBJ
         End If
 
         Dim vert As New Vector3()
-        If Single.TryParse(lineData(1), vert.X) = False Then
+        If Single.TryParse(lineData(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.X) = False Then
             vert.X = Single.NaN
         End If
 
-        If Single.TryParse(lineData(2), vert.Y) = False Then
+        If Single.TryParse(lineData(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Y) = False Then
             vert.Y = Single.NaN
         End If
 
-        If Single.TryParse(lineData(3), vert.Z) = False Then
+        If Single.TryParse(lineData(3), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Z) = False Then
             vert.Z = Single.NaN
         End If
 
@@ -1125,15 +1129,15 @@ Partial Public Class OBJ
         End If
 
         Dim vert As New Vector3()
-        If Single.TryParse(lineData(1), vert.X) = False Then
+        If Single.TryParse(lineData(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.X) = False Then
             vert.X = Single.NaN
         End If
 
-        If Single.TryParse(lineData(2), vert.Y) = False Then
+        If Single.TryParse(lineData(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Y) = False Then
             vert.Y = Single.NaN
         End If
 
-        If Single.TryParse(lineData(3), vert.Z) = False Then
+        If Single.TryParse(lineData(3), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Z) = False Then
             vert.Z = Single.NaN
         End If
 
@@ -1154,11 +1158,11 @@ Partial Public Class OBJ
         End If
 
         Dim vert As New Vector2()
-        If Single.TryParse(lineData(1), vert.X) = False Then
+        If Single.TryParse(lineData(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.X) = False Then
             vert.X = Single.NaN
         End If
 
-        If Single.TryParse(lineData(2), vert.Y) = False Then
+        If Single.TryParse(lineData(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Y) = False Then
             vert.Y = Single.NaN
         End If
 
@@ -1239,20 +1243,21 @@ Partial Public Class OBJ
 
         'relative (negative) index resolution
         For layers = 0 To lni.Count - 1
-            If lni(layers) < 0 Then
+            If lni(layers) < -1 Then
                 ' A negative OBJ index counts back from the elements read so far. The value was
                 ' already lowered by one, so -1 is stored as -2. With 10 locations it resolves to
-                ' 10 - 2 + 1 = 9, the last zero-based entry.
+                ' 10 - 2 + 1 = 9, the last zero-based entry. -1 stays: it marks an index that
+                ' is not there.
                 lni(layers) = m_Locations.Count + lni(layers) + 1
             End If
         Next
         For layers = 0 To lnt.Count - 1
-            If lnt(layers) < 0 Then
+            If lnt(layers) < -1 Then
                 lnt(layers) = m_Textures.Count + lnt(layers) + 1
             End If
         Next
         For layers = 0 To lnv.Count - 1
-            If lnv(layers) < 0 Then
+            If lnv(layers) < -1 Then
                 lnv(layers) = m_Normals.Count + lnv(layers) + 1
             End If
         Next
@@ -1417,15 +1422,15 @@ Partial Public Class OBJ
         End If
 
         Dim vert As New Vector3()
-        If Single.TryParse(lineData(1), vert.X) = False Then
+        If Single.TryParse(lineData(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.X) = False Then
             vert.X = Single.NaN
         End If
 
-        If Single.TryParse(lineData(2), vert.Y) = False Then
+        If Single.TryParse(lineData(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Y) = False Then
             vert.Y = Single.NaN
         End If
 
-        If Single.TryParse(lineData(3), vert.Z) = False Then
+        If Single.TryParse(lineData(3), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Z) = False Then
             vert.Z = Single.NaN
         End If
 
@@ -1440,15 +1445,15 @@ Partial Public Class OBJ
         End If
 
         Dim vert As New Vector3()
-        If Single.TryParse(lineData(1), vert.X) = False Then
+        If Single.TryParse(lineData(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.X) = False Then
             vert.X = Single.NaN
         End If
 
-        If Single.TryParse(lineData(2), vert.Y) = False Then
+        If Single.TryParse(lineData(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Y) = False Then
             vert.Y = Single.NaN
         End If
 
-        If Single.TryParse(lineData(3), vert.Z) = False Then
+        If Single.TryParse(lineData(3), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Z) = False Then
             vert.Z = Single.NaN
         End If
 
@@ -1463,15 +1468,15 @@ Partial Public Class OBJ
         End If
 
         Dim vert As New Vector3()
-        If Single.TryParse(lineData(1), vert.X) = False Then
+        If Single.TryParse(lineData(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.X) = False Then
             vert.X = Single.NaN
         End If
 
-        If Single.TryParse(lineData(2), vert.Y) = False Then
+        If Single.TryParse(lineData(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Y) = False Then
             vert.Y = Single.NaN
         End If
 
-        If Single.TryParse(lineData(3), vert.Z) = False Then
+        If Single.TryParse(lineData(3), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, vert.Z) = False Then
             vert.Z = Single.NaN
         End If
 
