@@ -49,9 +49,9 @@ Partial Public Class PolyFileWriter
     End Sub
     Private Function LoadTextStream(ByVal Path As String, Optional ByVal appendEndSegment As Boolean = True) As System.IO.MemoryStream
         Dim NewSegLine As String
-        ' Returns the same cached instance, rewound. Option Compare Text makes the path match
-        ' case-insensitive.
-        If _cachedSource = Path AndAlso _cachedStream IsNot Nothing AndAlso _cachedStream.Length > 0 Then
+        ' Returns the same cached instance, rewound, for the same path and end-segment choice.
+        ' Option Compare Text makes the path match case-insensitive.
+        If _cachedSource = Path AndAlso _cachedEndSegment = appendEndSegment AndAlso _cachedStream IsNot Nothing AndAlso _cachedStream.Length > 0 Then
             _cachedStream.Position = 0 'Start at beginning of file
             Return _cachedStream
         End If
@@ -87,6 +87,7 @@ Partial Public Class PolyFileWriter
         result.Position = 0
         _cachedStream = result
         _cachedSource = Path
+        _cachedEndSegment = appendEndSegment
         Return _cachedStream
     End Function
     Private Function ReadNormalizedVector3(ByVal buff() As Byte) As Vector3

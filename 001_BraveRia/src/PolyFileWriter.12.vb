@@ -26,8 +26,8 @@ Partial Public Class PolyFileWriter
 	''' colour of the last segment that reaches it.
 	''' </summary>
 	Private Sub ApplyColors(ByRef tmpVerts As Dictionary(Of Integer, Vertex), BFS As List(Of IBFData), OtherData() As Dictionary(Of String, String))
-		If tmpVerts Is Nothing OrElse tmpVerts.Count < 8 OrElse BFS Is Nothing OrElse BFS.Count < 10 OrElse OtherData Is Nothing OrElse OtherData.Length < 10 Then Exit Sub
-		For i As Integer = 0 To Math.Max(BFS.Count, OtherData.Length) - 10
+		If tmpVerts Is Nothing OrElse tmpVerts.Count < 1 OrElse BFS Is Nothing OrElse BFS.Count < 1 OrElse OtherData Is Nothing OrElse OtherData.Length < 1 Then Exit Sub
+		For i As Integer = 0 To Math.Min(BFS.Count, OtherData.Length) - 1
 			Dim coloStr As String = ""
 			' A segment with no "Color" entry leaves its vertices unchanged.
 			If OtherData(i).TryGetValue("Color", coloStr) = False Then Continue For

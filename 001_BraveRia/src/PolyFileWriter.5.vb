@@ -60,19 +60,19 @@ Partial Public Class PolyFileWriter
         ' check.
         If params Is Nothing Then params = New Dictionary(Of String, String)
 
-        Dim baseColorattr As String = ""
+        Dim minBoxattr As String = ""
         Dim maxBoxattr As String = ""
-        If params.TryGetValue("BaseColor", baseColorattr) = False Then baseColorattr = ""
+        If params.TryGetValue("MinBox", minBoxattr) = False Then minBoxattr = ""
         If params.TryGetValue("MaxBox", maxBoxattr) = False Then maxBoxattr = ""
         If params.TryGetValue("BaseColor", baseColor) = False Then baseColor = DEFAULT_COLOR
 
         ' The shape count comes from CountShapes only when both parameters are present and both
         ' parse. Otherwise ComputeIndexedBounds supplies both the bounds and the count.
-        If baseColorattr = "" OrElse maxBoxattr = "" Then
-            degree = ComputeIndexedBounds(locations, bodies, maxBox, minBox)
+        If minBoxattr = "" OrElse maxBoxattr = "" Then
+            degree = ComputeIndexedBounds(locations, bodies, minBox, maxBox)
         Else
-            If TryParseVector3(baseColorattr, minBox) = False OrElse TryParseVector3(maxBoxattr, maxBox) = False Then
-                degree = ComputeIndexedBounds(locations, bodies, maxBox, minBox)
+            If TryParseVector3(minBoxattr, minBox) = False OrElse TryParseVector3(maxBoxattr, maxBox) = False Then
+                degree = ComputeIndexedBounds(locations, bodies, minBox, maxBox)
             Else
                 degree = CountShapes(bodies)
             End If
@@ -98,8 +98,8 @@ Partial Public Class PolyFileWriter
         End Select
 
         ' Turned into a bit count (8, 16, 24 or 32) from the highest colour key. For example, a
-        ' highest key of 1000 gives 16. The same value goes into the header and is passed as the
-        ' width for each colour key.
+        ' highest key of 1000 gives 16. The bit count goes into the header, and each colour key
+        ' is written in that many bits, a byte for every eight.
         Dim VertexIndexColorLength As Integer = GetHighestColorKey(vertexIndexColor)
         Select Case VertexIndexColorLength
             Case Is < 256
@@ -127,8 +127,8 @@ Partial Public Class PolyFileWriter
         WriteString(ms, STR_BASE_COLOR & VertexIndexColorLength.ToString(_cultureInfo) & ">")
         WriteString(ms, STR_BODY_TABLE_OF_CONTENTS_LINK & vertexColorBits & STR_CONTENTS_LINK_TOC_VERSION)
         WriteString(ms, STR_BODY_BODY_INDEX_DEGREE & degree.ToString(_cultureInfo) & STR_DEGREE_END)
-        WriteString(ms, STR_BOUNDING_BOX_MIN & maxBox.X.ToString(_cultureInfo) & STR_STRING_SEPARATOR & maxBox.Y.ToString(_cultureInfo) & STR_STRING_SEPARATOR & maxBox.Z.ToString(_cultureInfo) & ">")
-        WriteString(ms, STR_BOUNDING_BOX_MAX & minBox.X.ToString(_cultureInfo) & STR_STRING_SEPARATOR & minBox.Y.ToString(_cultureInfo) & STR_STRING_SEPARATOR & minBox.Z.ToString(_cultureInfo) & ">")
+        WriteString(ms, STR_BOUNDING_BOX_MIN & minBox.X.ToString(_cultureInfo) & STR_STRING_SEPARATOR & minBox.Y.ToString(_cultureInfo) & STR_STRING_SEPARATOR & minBox.Z.ToString(_cultureInfo) & ">")
+        WriteString(ms, STR_BOUNDING_BOX_MAX & maxBox.X.ToString(_cultureInfo) & STR_STRING_SEPARATOR & maxBox.Y.ToString(_cultureInfo) & STR_STRING_SEPARATOR & maxBox.Z.ToString(_cultureInfo) & ">")
 
         Dim extra As String = ""
         If params.TryGetValue("Params", extra) Then
@@ -331,7 +331,7 @@ Partial Public Class PolyFileWriter
         Else
             WriteString(ms, STR_VERTEX_COLORS_BEGIN)
             For Each indexColor As KeyValuePair(Of Integer, Color) In vertexIndexColor
-                WriteIntPartial(ms, indexColor.Key, VertexIndexColorLength)
+                WriteIntPartial(ms, indexColor.Key, VertexIndexColorLength \ 8)
                 WriteColor(ms, indexColor.Value)
             Next
             WriteString(ms, STR_VERTEX_COLORS_END)

@@ -124,7 +124,7 @@ Partial Public Class PolyFileWriter
 
             Index = BFData(i).Cylinders.Count - 1
             For j As Integer = 0 To Index
-                For Each vb As Integer In BFData(i).Circles(j).GeneratedIndexes
+                For Each vb As Integer In BFData(i).Cylinders(j).GeneratedIndexes
                     Dim v As Vector3 = VertexList(vb)
                     If v.X < min.X Then min.X = v.X
                     If v.Y < min.Y Then min.Y = v.Y

@@ -155,9 +155,10 @@ Partial Public Class PolyFileWriter
             If values.Length > 0 Then
                 For Each item As String In values
                     Dim p = TryParseVector4(item, v4)
-                    v4List.Add(v4)
+                    If p Then v4List.Add(v4)
                 Next
-                ' The first four parsed pieces become the matrix rows, in order.
+                ' The first four pieces that parse become the matrix rows, in order; empty and
+                ' comma-only pieces between the brackets are skipped.
                 _Matrix4 = New Matrix4(v4List(0), v4List(1), v4List(2), v4List(3))
                 Return True
             Else

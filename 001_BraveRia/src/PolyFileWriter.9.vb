@@ -101,13 +101,14 @@ Partial Public Class PolyFileWriter
         ' a record count.
         For i As Long = start To stop_at - 1
             Dim l = sr.Seek(i, SeekOrigin.Begin)
+            ReDim lastLen(3)
             sr.Read(lastLen, 0, 4)
             ' The vertex count is a 24-bit little-endian value from the first three header bytes,
             ' and the fourth byte is ignored. Example: 5, 0, 0 with num 2 reads 10 bytes.
             Dim len = lastLen(0) + lastLen(1) * 256 + lastLen(2) * 65536
             i += 4
             ' The buffer is resized for the indices, which discards the header. The next pass
-            ' reads its header back into it.
+            ' sizes it for its header again.
             ReDim lastLen(len * num - 1)
             Dim l2 = sr.Seek(i, SeekOrigin.Begin)
             sr.Read(lastLen, 0, len * num)
@@ -125,6 +126,7 @@ Partial Public Class PolyFileWriter
         Dim lastLen(3) As Byte
         For i As Long = start To stop_at - 1
             sr.Seek(i, SeekOrigin.Begin)
+            ReDim lastLen(3)
             sr.Read(lastLen, 0, 4)
             i += 4
             ' Only the first header byte goes to SplitIndex, and the other three are not used.

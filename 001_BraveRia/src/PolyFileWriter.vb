@@ -37,12 +37,13 @@ Namespace BraveRia
         Private _bodyData As List(Of IBFData) = New List(Of IBFData)
         Private _metadata As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Private _positionProperties As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Private _bodyProperties As Dictionary(Of String, String)()
+        Private _bodyProperties As Dictionary(Of String, String)() = New Dictionary(Of String, String)() {}
         Private _dataOffset As Long
         Private _cachedText As String
         Private _keyBytes As Byte() = _textEncoding.GetBytes(StringTable.ReadString(6511))
         Private _cachedStream As MemoryStream
         Private _cachedSource As String
+        Private _cachedEndSegment As Boolean
         Private _filterCoefficients As Integer() = CreateFilterCoefficients()
 
         Private Shared Function CreateFilterCoefficients() As Integer()
