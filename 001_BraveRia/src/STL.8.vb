@@ -21,7 +21,7 @@ Partial Public Class STL
             Dim lastbuf As Integer = fs.Read(firstbuf, 0, 80)
             _headerSection = ""
             Dim buf() As Byte
-            Dim count As Integer
+            Dim count As Long
             Dim footofs As Long
             Dim v1, v2, v3, norm As Vector3
             For Each b As Byte In firstbuf

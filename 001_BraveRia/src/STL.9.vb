@@ -18,7 +18,7 @@ Partial Public Class STL
             fort = 2
             ' Only indexes 0 to 2 are scanned, so the normal at index 3 never affects the box.
             For Each verts As Vector3() In li
-                If verts.Length < 3 Then fort = verts.Length - 1
+                If verts.Length < 3 Then fort = verts.Length - 1 Else fort = 2
                 For c = 0 To fort
                     If verts(c).X > _boundingBoxMax.X Then _
                         _boundingBoxMax.X = verts(c).X

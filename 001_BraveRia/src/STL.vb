@@ -166,7 +166,7 @@ Partial Public Class STL
         Try
             ' The binary header is exactly 80 bytes. A shorter _headerSection is padded with
             ' spaces, so an empty one becomes 80 spaces, and a longer one is cut.
-            Dim header As String = IIf(_headerSection.Length < 80, _headerSection + Space(80 - _headerSection.Length), _
+            Dim header As String = If(_headerSection.Length < 80, _headerSection + Space(80 - _headerSection.Length), _
                 Mid(_headerSection, 1, 80)).ToString
             Dim s() As Byte = AsciiEncoding.GetBytes(header)
             f.Write(s, 0, s.Length)

@@ -25,10 +25,10 @@ Public Class StlTests
     End Function
 
     ''' <summary>A binary STL with the triangles above, each stored with normal (0,0,7).</summary>
-    Private Function WriteBinary(name As String) As STL
+    Private Function WriteBinary(name As String, Optional headerCount As Integer = 2) As STL
         Using w As New BinaryWriter(File.Create(Path.Combine(_folder, name)))
             w.Write(New Byte(79) {})
-            w.Write(Triangles.Length)
+            w.Write(headerCount)
             For Each t In Triangles
                 For Each v In {New Vector3(0, 0, 7), t(0), t(1), t(2)}
                     w.Write(v.X) : w.Write(v.Y) : w.Write(v.Z)
@@ -57,6 +57,14 @@ Public Class StlTests
             data = stl.ToVector3()
             Assert.Equal(3, data(0).Length)
             Assert.Equal(Triangles(1)(2), data(1)(2))
+        Next
+        ' A header count past what fits in 50-byte records of an Integer is read to the file's end.
+        stl = WriteBinary("big.stl", 50000000)
+        stl.BinaryImport = STL.BinaryLength.FileLength
+        For Each behavior In {STL.LoadBehavior.CalculateNormal, STL.LoadBehavior.ImportNormal, STL.LoadBehavior.None}
+            stl.ImportBehavior = behavior
+            Assert.Equal(2, stl.ToVector3().Length)
+            Assert.False(stl.HeaderInfoMatches)
         Next
     End Sub
 
