@@ -160,7 +160,18 @@ void main() { color = vec4(0.0, 0.0, a, 1.0); }"
         Assert.Equal("", AppLog.FileContents)
         AppLog.SetLogFile(IO.Path.Combine(folder, "missing") & IO.Path.DirectorySeparatorChar)
         Assert.Throws(Of IO.DirectoryNotFoundException)(Sub() AppLog.WriteLog("lost"))
-        AppLog.SetLogFile(folder)
+        ' Where the log folder beside the library can't be made, the log goes to application data.
+        Dim blocker = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(AppLog).Assembly.Location), "Log")
+        IO.File.WriteAllText(blocker, "")
+        Try
+            AppLog.SetLogFile("")
+            AppLog.WriteLog("moved")
+            Assert.StartsWith(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), AppLog.LogBaseFolder)
+            Assert.EndsWith("moved" & Environment.NewLine, AppLog.FileContents)
+        Finally
+            IO.File.Delete(blocker)
+            AppLog.SetLogFile(folder)
+        End Try
     End Sub
 
     <Fact>

@@ -62,6 +62,7 @@ Namespace Bootstrap
         Public Sub Resize(ByVal s As Drawing.Size, ByVal bs As Drawing.Size)
             ' TexImage2D fixes the texture size, so a new size needs a new texture. The text is
             ' not redrawn here; the new texture stays blank until the next SetText or AddText.
+            Me.bitmapVar.Dispose()
             Me.bitmapVar = New Drawing.Bitmap(bs.Width, bs.Height)
             Me.sizeVar = s
             Me.ReleaseTexture()
@@ -97,7 +98,9 @@ Namespace Bootstrap
                     ' Fully transparent pixels, so with the blend mode in Draw only the text
                     ' shows.
                     g.Clear(Drawing.Color.FromArgb(0, 0, 0, 0))
-                    g.FillRectangle(New Drawing.SolidBrush(Drawing.Color.FromArgb(0, 0, 0, 0)), 0, 0, Me.sizeVar.Width, Me.sizeVar.Height)
+                    Using clearBrush As New Drawing.SolidBrush(Drawing.Color.FromArgb(0, 0, 0, 0))
+                        g.FillRectangle(clearBrush, 0, 0, Me.sizeVar.Width, Me.sizeVar.Height)
+                    End Using
                     g.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
                     For i As Integer = 0 To Me.textsVar.Count - 1
                         g.DrawString(Me.textsVar(i), Me.textFontVar, Me.brushesVar(i), Me.positionsVar(i))
@@ -106,8 +109,9 @@ Namespace Bootstrap
                 ' A 32bpp ARGB bitmap is stored in memory as B, G, R, A bytes, which is why Bgra
                 ' is passed to GL.
                 Dim bmd As BitmapData = Me.bitmapVar.LockBits(New Drawing.Rectangle(0, 0, Me.bitmapVar.Width, Me.bitmapVar.Height), ImageLockMode.ReadOnly, Drawing.Imaging.PixelFormat.Format32bppArgb)
-                ' TexSubImage2D writes into the texture currently bound to Texture2D, so this
-                ' sprite's texture has to be bound and a GL context current when this runs.
+                ' TexSubImage2D writes into the texture bound to Texture2D, so this sprite's texture
+                ' is bound first; a GL context has to be current when this runs.
+                GL.BindTexture(TextureTarget.Texture2D, Me.textureIdVar)
                 GL.TexSubImage2D(TextureTarget.Texture2D, 0, 0, 0, Me.bitmapVar.Width, Me.bitmapVar.Height,
                                  OpenTK.Graphics.OpenGL.PixelFormat.Bgra, PixelType.UnsignedByte, bmd.Scan0)
                 Me.bitmapVar.UnlockBits(bmd)

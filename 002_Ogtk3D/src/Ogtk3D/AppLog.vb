@@ -74,13 +74,19 @@ Namespace Ogtk3D
             End Try
 
 
-            ' A failure to create the folder is ignored here. The next WriteLog will then throw
-            ' when its StreamWriter opens the file.
+            ' When the folder can't be made there, the application data folder is used, and the
+            ' fixed fallback folder when that can't be made either.
             Try
                 If Not My.Computer.FileSystem.DirectoryExists(_logFolderLocation) Then
                     My.Computer.FileSystem.CreateDirectory(_logFolderLocation)
                 End If
             Catch ex As Exception
+                Try
+                    _logFolderLocation = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & AppLogStrings.LogAppDataFolderName
+                    My.Computer.FileSystem.CreateDirectory(_logFolderLocation)
+                Catch ex1 As Exception
+                    _logFolderLocation = AppLogStrings.ShellErrorOneDataDir
+                End Try
             End Try
 
         End Sub

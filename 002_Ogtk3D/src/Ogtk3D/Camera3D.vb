@@ -153,7 +153,8 @@ Public Class Camera3D
             Dim ortho As Vector2 = CalculateOrthographicViewPort(pViewportWidth, pViewportHeight)
             pProjectionMatrix = Matrix4.CreateOrthographic(ortho.X, ortho.Y, pNearPlane, pFarPlane)
         Else
-            Dim aspect As Single = CSng(pViewportWidth / pViewportHeight)
+            ' GetAspectRatio falls back to 1 when either viewport dimension is zero.
+            Dim aspect As Single = GetAspectRatio
             pProjectionMatrix = Matrix4.CreatePerspectiveFieldOfView(pFov, aspect, pNearPlane, pFarPlane)
         End If
     End Sub

@@ -87,9 +87,9 @@ Partial Public Class OpenTKUserControl
         Dim lowerCorner As Vector3 = New Vector3(Single.MaxValue, Single.MaxValue, Single.MaxValue)
         Dim upperCorner As Vector3 = New Vector3(Single.MinValue, Single.MinValue, Single.MinValue)
 
-        For i As Integer = first To last
+        For i As Integer = first To last - 1
             Dim tempVertex As Vertex() = New Vertex(0) {}
-            GL.GetBufferSubData(Of Vertex)(BufferTarget.ArrayBuffer, New IntPtr(first * 32), New IntPtr(3 * 32), tempVertex)
+            GL.GetBufferSubData(Of Vertex)(BufferTarget.ArrayBuffer, New IntPtr(i * 32), New IntPtr(32), tempVertex)
 
             currentVertex = tempVertex(0)
 
@@ -199,9 +199,9 @@ Partial Public Class OpenTKUserControl
             Return
         End If
 
-        If _boundingBox IsNot Nothing Then
-            ' Half the box diagonal. A box from -1 to 1 gives √12 / 2 ≈ 1.73. This uses the box as
-            ' it stands, before the fallback below can replace it.
+        If _boundingBox IsNot Nothing AndAlso _boundingBox(0).X <> Single.MaxValue Then
+            ' Half the box diagonal. A box from -1 to 1 gives √12 / 2 ≈ 1.73. A box that still
+            ' holds ComputeBounds' starting extreme counts as no box.
             _camera.BoundingSphereSize = (_boundingBox(1) - _boundingBox(0)).Length / 2.0F
         Else
             _camera.BoundingSphereSize = 1
@@ -342,19 +342,19 @@ Partial Public Class OpenTKUserControl
             ' A normalized copy goes up and the stored field keeps what was set. The default
             ' (1, 1, 4) has length √18 ≈ 4.24 and goes up as about (0.24, 0.24, 0.94).
             Dim lightDirection As Vector3 = _cameraTarget.Normalized()
-            If _lightDirUniform > 0 Then
+            If _lightDirUniform > -1 Then
                 GL.Uniform3(_lightDirUniform, lightDirection.X, lightDirection.Y, lightDirection.Z)
             End If
 
-            If _ambientUniform > 0 Then
+            If _ambientUniform > -1 Then
                 GL.Uniform3(_ambientUniform, _ambientColor(0), _ambientColor(1), _ambientColor(2))
             End If
 
-            If _diffuseUniform > 0 Then
+            If _diffuseUniform > -1 Then
                 GL.Uniform3(_diffuseUniform, _diffuseColor(0), _diffuseColor(1), _diffuseColor(2))
             End If
 
-            If _rotateStep > 0 Then
+            If _rotateStep > -1 Then
                 GL.Uniform1(_rotateStep, _pointSize)
             End If
         End If

@@ -113,6 +113,7 @@ Partial Public Class OpenTKUserControl
 
             GL.GetShaderInfoLog(loc_hShader, info)
             GL.GetShader(loc_hShader, ShaderParameter.CompileStatus, status_code)
+            GL.DeleteShader(loc_hShader)
 
         Catch ex As Exception
             Throw
@@ -142,6 +143,7 @@ Partial Public Class OpenTKUserControl
 
             GL.GetShaderInfoLog(loc_hShader, info)
             GL.GetShader(loc_hShader, ShaderParameter.CompileStatus, status_code)
+            GL.DeleteShader(loc_hShader)
 
         Catch ex As Exception
             Throw
@@ -172,6 +174,7 @@ Partial Public Class OpenTKUserControl
 
             GL.GetShaderInfoLog(loc_hShader, info)
             GL.GetShader(loc_hShader, ShaderParameter.CompileStatus, status_code)
+            GL.DeleteShader(loc_hShader)
 
         Catch ex As Exception
             Throw

@@ -112,7 +112,7 @@ Partial Public Class OpenTKUserControl
                 verts(0) = New Vertex(positions(0), tNormal, colors(0))
                 verts(1) = New Vertex(positions(1), tNormal, colors(0))
                 verts(2) = New Vertex(positions(2), tNormal, colors(1))
-            Case 3
+            Case Is >= 3
                 verts(0) = New Vertex(positions(0), tNormal, colors(0))
                 verts(1) = New Vertex(positions(1), tNormal, colors(1))
                 verts(2) = New Vertex(positions(2), tNormal, colors(2))
@@ -175,7 +175,7 @@ Partial Public Class OpenTKUserControl
             Case 1
                 verts(0) = New Vertex(positions(0), colors(0))
                 verts(1) = New Vertex(positions(1), colors(0))
-            Case 2
+            Case Is >= 2
                 verts(0) = New Vertex(positions(0), colors(0))
                 verts(1) = New Vertex(positions(1), colors(1))
         End Select

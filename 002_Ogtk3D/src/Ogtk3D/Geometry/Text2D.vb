@@ -56,6 +56,7 @@ Namespace Ogtk3D.Geometry
         ''' Resize
         ''' </summary>
         Public Sub Resize(ClientSize As Size, areaSize As Size)
+            TextBitmap.Dispose()
             TextBitmap = New Bitmap(areaSize.Width, areaSize.Height)
             _clientSize = ClientSize
             Dispose()
@@ -93,7 +94,9 @@ Namespace Ogtk3D.Geometry
                 Dim bmpData As BitmapData
                 Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(TextBitmap)
                     g.Clear(Color.FromArgb(0, 0, 0, 0))
-                    g.FillRectangle(New SolidBrush(Color.FromArgb(0, 0, 0, 0)), 0, 0, _clientSize.Width, _clientSize.Height)
+                    Using clearBrush As New SolidBrush(Color.FromArgb(0, 0, 0, 0))
+                        g.FillRectangle(clearBrush, 0, 0, _clientSize.Width, _clientSize.Height)
+                    End Using
                     g.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
                     For i As Integer = 0 To _lines.Count - 1
                         g.DrawString(_lines(i), _textFont, _colours(i), _positions(i))
