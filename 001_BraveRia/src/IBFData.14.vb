@@ -50,9 +50,6 @@ Partial Public Class IBFData
             Public ReadOnly Property HasZeroDiagonal() As Boolean
                 Get
                     Dim bCompatibleVectors As Boolean = Me.IsSquare
-                    Dim bFlag As Boolean
-
-                    bFlag = bFlag
 
                     Dim bNonRemovableKnotFound As Boolean = False
 

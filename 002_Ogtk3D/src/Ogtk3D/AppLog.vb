@@ -61,25 +61,11 @@ Namespace Ogtk3D
         ''' </summary>
         ''' <remarks></remarks>
         Private Shared Sub InitializePath()
-            ' If the assembly location cannot be read, the application data folder is used. If
-            ' that also fails, a fixed fallback folder is used.
+            ' If the assembly location cannot be read or its log folder cannot be made, the
+            ' application data folder is used. If that also fails, a fixed fallback folder is used.
             Try
                 _logFolderLocation = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) & AppLogStrings.LogBaseFolder
-            Catch ex As Exception
-                Try
-                    _logFolderLocation = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & AppLogStrings.LogAppDataFolderName
-                Catch ex1 As Exception
-                    _logFolderLocation = AppLogStrings.ShellErrorOneDataDir
-                End Try
-            End Try
-
-
-            ' When the folder can't be made there, the application data folder is used, and the
-            ' fixed fallback folder when that can't be made either.
-            Try
-                If Not My.Computer.FileSystem.DirectoryExists(_logFolderLocation) Then
-                    My.Computer.FileSystem.CreateDirectory(_logFolderLocation)
-                End If
+                My.Computer.FileSystem.CreateDirectory(_logFolderLocation)
             Catch ex As Exception
                 Try
                     _logFolderLocation = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & AppLogStrings.LogAppDataFolderName

@@ -87,12 +87,7 @@ Partial Public Class OpenTKUserControl
         Dim lowerCorner As Vector3 = New Vector3(Single.MaxValue, Single.MaxValue, Single.MaxValue)
         Dim upperCorner As Vector3 = New Vector3(Single.MinValue, Single.MinValue, Single.MinValue)
 
-        For i As Integer = first To last - 1
-            Dim tempVertex As Vertex() = New Vertex(0) {}
-            GL.GetBufferSubData(Of Vertex)(BufferTarget.ArrayBuffer, New IntPtr(i * 32), New IntPtr(32), tempVertex)
-
-            currentVertex = tempVertex(0)
-
+        For Each currentVertex In ReadVertexBuffer(first, last - first)
             If currentVertex.Position.X >= _defaultPosition.X Then
                 Continue For
             End If
