@@ -509,9 +509,9 @@ Partial Public Class OBJ
 
             lb = New List(Of Vector3)
             For Each normalIndex As Integer In Me.m_PolyNormals(index)
-                ' Normal indices past the end of m_Normals are dropped. lb can then be shorter
-                ' than la, and the remaining corners get no entry.
-                If m_Normals.Count > normalIndex Then lb.Add(Me.m_Normals(normalIndex))
+                ' The -1 mark of a missing normal and indices past the end of m_Normals are
+                ' dropped. lb can then be shorter than la, and the remaining corners get no entry.
+                If normalIndex > -1 AndAlso m_Normals.Count > normalIndex Then lb.Add(Me.m_Normals(normalIndex))
             Next
 
             For i = 0 To la.Count - 1
