@@ -9,7 +9,7 @@ Partial Public Class IBFData
             ' A value set earlier is kept; otherwise a negative wrapped index marks the cylinder
             ' as capped.
             If Not _isCapped.HasValue Then _isCapped = (nIndexA < 0)
-            Dim useBezier As Boolean = _isCapped.Value
+            Dim isCapped As Boolean = _isCapped.Value
             Dim eA0D1 As Int32 = _definingIndices(1)
             Dim eA0D2 As Int32 = _definingIndices(2)
             Dim centerB As Int32 = _definingIndices(3)
@@ -24,60 +24,60 @@ Partial Public Class IBFData
             Dim center0() As OpenTK.Vector3 = {allPoints(Math.Abs(nIndexA)), allPoints(Math.Abs(nIndexB))}
             Dim normal() As OpenTK.Vector3 = {OpenTK.Vector3.Cross(ray1(0) - ray0(0), center0(0) - ray0(0)).Normalized, OpenTK.Vector3.Cross(ray1(1) - ray0(1), center0(1) - ray0(1)).Normalized}
             Dim norm() As OpenTK.Quaternion = {OpenTK.Quaternion.FromAxisAngle(OpenTK.Vector3.Cross(OpenTK.Vector3.UnitZ, normal(0)), OpenTK.Vector3.CalculateAngle(OpenTK.Vector3.UnitZ, normal(0))), OpenTK.Quaternion.FromAxisAngle(OpenTK.Vector3.Cross(OpenTK.Vector3.UnitZ, normal(1)), OpenTK.Vector3.CalculateAngle(OpenTK.Vector3.UnitZ, normal(1)))}
-            '//now find the kots.
-            Dim kots() As Int32
+            '//now find the knots.
+            Dim knots() As Int32
             Dim angle() As Single
             '//this is the code that handles the items in the lists.
-            If useBezier Then
+            If isCapped Then
                 ' Capped cylinders skip the angle measurement: two knots over an angle of 1.0 give
                 ' an increment of 0.5.
-                kots = {2, 2}
+                knots = {2, 2}
                 angle = {1.0F, 1.0F}
             Else
                 angle = {OpenTK.Vector3.CalculateAngle(ray1(0) - ray0(0), center0(0) - ray0(0)), OpenTK.Vector3.CalculateAngle(ray1(1) - ray0(1), center0(1) - ray0(1))}
                 ' The factor works out to 2 * angle, so one knot per half radian: a quarter turn
                 ' (about 1.571) gives 3.14, rounded to 3.
-                kots = {CInt(Math.Round(CSng(Math.PI / 2) * angle(0) / (Math.PI / 4), 0, MidpointRounding.AwayFromZero)), CInt(Math.Round(CSng(Math.PI / 2) * angle(1) / (Math.PI / 4), 0, MidpointRounding.AwayFromZero))}
+                knots = {CInt(Math.Round(CSng(Math.PI / 2) * angle(0) / (Math.PI / 4), 0, MidpointRounding.AwayFromZero)), CInt(Math.Round(CSng(Math.PI / 2) * angle(1) / (Math.PI / 4), 0, MidpointRounding.AwayFromZero))}
             End If
             ' A zero count would make the increment below divide by zero, so every arc gets at
             ' least one knot.
-            If kots(0) = 0 Then kots(0) = 1
-            If kots(1) = 0 Then kots(1) = 1
+            If knots(0) = 0 Then knots(0) = 1
+            If knots(1) = 0 Then knots(1) = 1
             ' Only a count of exactly 4 is lowered to 3; other counts stay as they are.
-            If kots(0) = 4 Then kots(0) -= 1
-            If kots(1) = 4 Then kots(1) -= 1
-            '//at this point we know the kots
-            Dim kotIncrement() As Single = {angle(0) / kots(0), angle(1) / kots(1)}
+            If knots(0) = 4 Then knots(0) -= 1
+            If knots(1) = 4 Then knots(1) -= 1
+            '//at this point we know the knots
+            Dim knotIncrement() As Single = {angle(0) / knots(0), angle(1) / knots(1)}
             ' The first arc starts at the current end of the list, so its first point has this
             ' index.
-            Dim centerA0 As Int32 = allPoints.Count
-            IBFData.AddArcPoints(allPoints, ray0(0), ray1(0), center0(0), kotIncrement(0), kots(0), ray1(0))
-            Dim centerA0_1 As Int32 = allPoints.Count - 1
-            IBFData.AddArcPoints(allPoints, ray0(1), ray1(1), center0(1), kotIncrement(1), kots(1), ray1(1))
-            Dim centerB0 As Int32 = allPoints.Count - 1
-            _arcEndIndexBottom = centerA0_1
-            _arcEndIndexTop = centerB0
+            Dim arcStartA As Int32 = allPoints.Count
+            IBFData.AddArcPoints(allPoints, ray0(0), ray1(0), center0(0), knotIncrement(0), knots(0), ray1(0))
+            Dim arcEndA As Int32 = allPoints.Count - 1
+            IBFData.AddArcPoints(allPoints, ray0(1), ray1(1), center0(1), knotIncrement(1), knots(1), ray1(1))
+            Dim arcEndB As Int32 = allPoints.Count - 1
+            _arcEndIndexBottom = arcEndA
+            _arcEndIndexTop = arcEndB
             '//now because the cylinder is outlined the points are generated in an ordered fashion.
-            Dim centerB0_1 As Int32 = centerA0_1 + 1
+            Dim arcStartB As Int32 = arcEndA + 1
             ' Equals the number of points the first arc added, so i0 + quadStep is the matching
             ' point on the second arc.
-            Dim quadStep As Int32 = centerB0_1 - centerA0 '//increment to a set of quads from one centerA0
+            Dim quadStep As Int32 = arcStartB - arcStartA '//increment to a set of quads from one arcStartA
             Dim ret As New List(Of Int32)
             ' These two triangles join the defining edge points to the first point of each arc.
             ret.Add(eA0D1)
-            ret.Add(centerA0)
+            ret.Add(arcStartA)
             ret.Add(eB0D1)
-            ret.Add(centerB0_1)
+            ret.Add(arcStartB)
             ret.Add(eB0D1)
-            ret.Add(centerA0)
-            For i0 As Int32 = centerA0 To centerA0_1 - 1 Step 1
+            ret.Add(arcStartA)
+            For i0 As Int32 = arcStartA To arcEndA - 1 Step 1
                 ret.Add(i0)
                 ret.Add(i0 + 1)
                 ret.Add(i0 + quadStep)
             Next
             ' Each step adds the second triangle of a quad, reaching back to the first arc one
             ' point past the match.
-            For i0 As Int32 = centerB0_1 To centerB0 - 1 Step 1
+            For i0 As Int32 = arcStartB To arcEndB - 1 Step 1
                 ret.Add(i0 + 1)
                 ret.Add(i0)
                 ret.Add(i0 - quadStep + 1)
@@ -166,19 +166,19 @@ Partial Public Class IBFData
     End Class
 
     Partial Public Class NurbSurface
-        Dim FaceIndices() As Int32
+        Dim _perimeterPoints() As Int32
         Dim _knotPoints() As Int32
-        Dim VertexIndices() As Int32
-        Dim BoundaryEdges() As Int32
-        Dim LineIndices() As Int32
-        Dim EdgeIndices() As Int32
-        Dim PatchIndices() As Int32
+        Dim _curvePoints() As Int32
+        Dim _perimeterEdges() As Int32
+        Dim _bezierCurves() As Int32
+        Dim _controlEdges() As Int32
+        Dim _facets() As Int32
         Dim _uCount As Int32
         Dim _vCount As Int32
         Dim _alongU As Boolean = True
         Dim _alongV As Boolean = True
-        Dim _degreeU As Int32 = 3
-        Dim _degreeV As Int32 = 3
+        Dim _divisionsU As Int32 = 3
+        Dim _divisionsV As Int32 = 3
         Public Sub New(ByVal widthU As Int32, ByVal heightV As Int32, ByVal knotPoints As Int32())
             _knotPoints = knotPoints.Clone
             ' The grid holds widthU * heightV knots, e.g. 4 by 3 needs exactly 12.
@@ -200,7 +200,7 @@ Partial Public Class IBFData
 
         Public ReadOnly Property PerimeterPoints() As Int32()
             Get
-                Return FaceIndices
+                Return _perimeterPoints
             End Get
         End Property
 
@@ -212,25 +212,25 @@ Partial Public Class IBFData
 
         Public ReadOnly Property CurvePoints() As Int32()
             Get
-                Return VertexIndices
+                Return _curvePoints
             End Get
         End Property
 
         Public ReadOnly Property BezierCurves() As Int32()
             Get
-                Return LineIndices
+                Return _bezierCurves
             End Get
         End Property
 
         Public ReadOnly Property PerimeterEdges() As Int32()
             Get
-                Return BoundaryEdges
+                Return _perimeterEdges
             End Get
         End Property
 
         Public ReadOnly Property ControlEdges() As Int32()
             Get
-                Return EdgeIndices
+                Return _controlEdges
             End Get
         End Property
     End Class

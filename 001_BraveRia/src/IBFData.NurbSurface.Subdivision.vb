@@ -48,12 +48,12 @@ Partial Public Class IBFData
                 ' The endpoints are copied rather than evaluated, so they stay exactly equal to
                 ' the input points. An empty curve throws here.
                 aaCurvesderived(iPolyNumber).Add(aCurves(iPolyNumber)(0)) 'Adding the first point
-                Dim im As Integer = Me._degreeU - 1
+                Dim im As Integer = Me._divisionsU - 1
                 For iVertexNumber = 1 To im
-                    ' Evenly spaced parameters i/_degreeU. With _degreeU = 4 this gives 0.25, 0.5
-                    ' and 0.75, so each curve becomes 5 points. With _degreeU of 1 or less only
-                    ' the two endpoints remain.
-                    Dim weight As Single = 1.0F / Me._degreeU * iVertexNumber
+                    ' Evenly spaced parameters i/_divisionsU. With _divisionsU = 4 this gives 0.25,
+                    ' 0.5 and 0.75, so each curve becomes 5 points. With _divisionsU of 1 or less
+                    ' only the two endpoints remain.
+                    Dim weight As Single = 1.0F / Me._divisionsU * iVertexNumber
                     Dim pToAdd As OpenTK.Vector3 = BSplineEvaluator.Evaluate(aCurves(iPolyNumber), weight)
                     aaCurvesderived(iPolyNumber).Add(pToAdd)
                 Next
@@ -189,11 +189,11 @@ Partial Public Class IBFData
             For iVertexNumber = 0 To n3
                 cCurvesderived(iVertexNumber) = New List(Of OpenTK.Vector3)
                 cCurvesderived(iVertexNumber).Add(bbCurvesderived(iVertexNumber)(0)) 'Adding the first point
-                ' Each column becomes _degreeV+1 points. For example, 4 gives 0.25, 0.5 and 0.75
+                ' Each column becomes _divisionsV+1 points. For example, 4 gives 0.25, 0.5 and 0.75
                 ' plus both ends.
-                Dim n4 As Integer = Me._degreeV - 1
+                Dim n4 As Integer = Me._divisionsV - 1
                 For iPolyNumber = 1 To n4
-                    Dim weight As Single = 1.0F / Me._degreeV * iPolyNumber
+                    Dim weight As Single = 1.0F / Me._divisionsV * iPolyNumber
                     Dim pToAdd As OpenTK.Vector3 = BSplineEvaluator.Evaluate(bbCurvesderived(iVertexNumber), weight)
                     cCurvesderived(iVertexNumber).Add(pToAdd)
                 Next

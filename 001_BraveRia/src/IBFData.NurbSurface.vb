@@ -14,7 +14,7 @@ Partial Public Class IBFData
 	Public ReadOnly Property Facets() As Integer()
 		Get
 			' Callers receive the stored array itself, not a copy.
-			Return PatchIndices
+			Return _facets
 		End Get
 	End Property
 	Public ReadOnly Property CountU() As Integer
@@ -51,18 +51,18 @@ Partial Public Class IBFData
 	End Property
 	Public Property DivisionsU() As Integer
 		Get
-			Return _degreeU
+			Return _divisionsU
 		End Get
 		Set(ByVal value As Integer)
-			_degreeU = value
+			_divisionsU = value
 		End Set
 	End Property
 	Public Property DivisionsV() As Integer
 		Get
-			Return _degreeV
+			Return _divisionsV
 		End Get
 		Set(ByVal value As Integer)
-			_degreeV = value
+			_divisionsV = value
 		End Set
 	End Property
 	#End Region

@@ -7,7 +7,7 @@ Partial Public Class IBFData
     ''' <summary>
     ''' Appends to the caller's lists without clearing them.
     ''' </summary>
-    Private Sub SplitTriangles(ByRef triangles As List(Of Integer()), ByRef edges As List(Of Integer()), ByRef indices As List(Of Integer))
+    Private Sub AddPrismFaces(ByRef triangles As List(Of Integer()), ByRef edges As List(Of Integer()), ByRef indices As List(Of Integer))
 
         ' An absent or empty store leaves all three lists unchanged.
         If _prismStore Is Nothing OrElse _prismStore.Count = 0 Then Exit Sub

@@ -4,18 +4,18 @@ Namespace BraveRia
 Partial Public Class IBFData
 
     ''' <summary>
-    ''' Appends triangles, edges and key corners for every primary group to the caller's lists. It
+    ''' Appends triangles, edges and key corners for every tet to the caller's lists. It
     ''' only adds, so entries already in those lists stay and the caller must clear them between
     ''' runs.
     ''' </summary>
-    Private Sub SplitPrimaryFaces(ByRef triangles As List(Of Integer()), ByRef edges As List(Of Integer()), ByRef cornerIndices As List(Of Integer))
+    Private Sub AddTetFaces(ByRef triangles As List(Of Integer()), ByRef edges As List(Of Integer()), ByRef cornerIndices As List(Of Integer))
         ' Count is read only when the list exists, so a missing list never dereferences Nothing
         ' here.
-        If If(_primaryFaces Is Nothing, (IntLiterals.GetInt(11492) And &HFF) <> 0, _primaryFaces.Count = IntLiterals.GetInt(11488)) Then Return
+        If If(_tetStore Is Nothing, (IntLiterals.GetInt(11492) And &HFF) <> 0, _tetStore.Count = IntLiterals.GetInt(11488)) Then Return
 
         ' Each group adds exactly four triangles and six edges, in list order. Group 2's triangles
         ' therefore sit at positions 8 to 11 and its edges at 12 to 17 of the newly added part.
-        For Each c As Integer() In _primaryFaces
+        For Each c As Integer() In _tetStore
             ' Every group must hold enough entries for the highest position read below, or the
             ' index throws mid-loop and leaves the output lists partly filled.
             Dim tri1(IntLiterals.GetInt(11496) - 1) As Integer
@@ -85,10 +85,10 @@ Partial Public Class IBFData
     End Sub
 
     ''' <summary>
-    ''' Same contract as the primary pass, applied to the pyramid groups: it appends to the given
+    ''' Same contract as the tet pass, applied to the pyramids: it appends to the given
     ''' lists and never clears them.
     ''' </summary>
-    Private Sub SplitSecondaryFaces(ByRef triangles As List(Of Integer()), ByRef edges As List(Of Integer()), ByRef cornerIndices As List(Of Integer))
+    Private Sub AddPyramidFaces(ByRef triangles As List(Of Integer()), ByRef edges As List(Of Integer()), ByRef cornerIndices As List(Of Integer))
         If If(_pyramidStore Is Nothing, (IntLiterals.GetInt(11744) And &HFF) <> 0, _pyramidStore.Count = IntLiterals.GetInt(11740)) Then Return
 
         ' Each group adds six triangles and eight edges. Group 2's triangles sit at positions 12

@@ -3,30 +3,18 @@ Imports OpenTK
 Namespace BraveRia
 Partial Public Class IBFData
 #Region " Private members "
-    Private _
-        _triangleStore As New List(Of Integer())
-    Private _
-        _quadStore As New List(Of Integer())
-    Private _
-        _primaryFaces As New List(Of Integer())
-    Private _
-        _pyramidStore As New List(Of Integer())
-    Private _
-        _prismStore As New List(Of Integer())
-    Private _
-        _hexagonalStore As New List(Of Integer())
-    Private _
-        _circleStore As New List(Of Circle)
-    Private _
-        _cylinderStore As New List(Of Cylinder)
-    Private _
-        _polyStore As New List(Of Poly)
-    Private _
-        _nurbStore As New List(Of NurbSurface)
-    Private _
-        _cloneFlag As Boolean = False
-    Private _
-        _cloneReferenceNumber As Integer
+    Private _triangleStore As New List(Of Integer())
+    Private _quadStore As New List(Of Integer())
+    Private _tetStore As New List(Of Integer())
+    Private _pyramidStore As New List(Of Integer())
+    Private _prismStore As New List(Of Integer())
+    Private _hexagonalStore As New List(Of Integer())
+    Private _circleStore As New List(Of Circle)
+    Private _cylinderStore As New List(Of Cylinder)
+    Private _polyStore As New List(Of Poly)
+    Private _nurbStore As New List(Of NurbSurface)
+    Private _cloneFlag As Boolean = False
+    Private _cloneReferenceNumber As Integer
 #End Region
 
 #Region " Constructors/Destructor "
@@ -84,10 +72,10 @@ Partial Public Class IBFData
 
     Public Property Tets() As List(Of Integer())
         Get
-            Return _primaryFaces
+            Return _tetStore
         End Get
         Set(ByVal value As List(Of Integer()))
-            _primaryFaces = value
+            _tetStore = value
         End Set
     End Property
 
@@ -212,11 +200,10 @@ Partial Public Class IBFData
             .Prisms = CloneIndexList(Prisms)
             .Hexagonals = CloneIndexList(Hexagonals)
 
-            ' The CloneCircles overloads are chosen by the list's element type.
             .Circles = CloneCircles(Circles)
-            .Cylinders = CloneCircles(Cylinders)
-            .Polys = CloneCircles(Polys)
-            .Nurbs = CloneCircles(Nurbs)
+            .Cylinders = CloneCylinders(Cylinders)
+            .Polys = ClonePolys(Polys)
+            .Nurbs = CloneNurbs(Nurbs)
 
             .IsClone = Me.IsClone
             ' The backing field is written directly because the CloneReference setter would force
@@ -244,7 +231,7 @@ Partial Public Class IBFData
         Return returnedClone
     End Function
 
-    Private Function CloneCircles(ByVal l As List(Of Cylinder)) As List(Of Cylinder)
+    Private Function CloneCylinders(ByVal l As List(Of Cylinder)) As List(Of Cylinder)
         Dim returnedClone As New List(Of Cylinder)
         For Each i In l
             returnedClone.Add(i.Clone)
@@ -252,7 +239,7 @@ Partial Public Class IBFData
         Return returnedClone
     End Function
 
-    Private Function CloneCircles(ByVal l As List(Of Poly)) As List(Of Poly)
+    Private Function ClonePolys(ByVal l As List(Of Poly)) As List(Of Poly)
         Dim returnedClone As New List(Of Poly)
         For Each i In l
             returnedClone.Add(i.Clone)
@@ -260,7 +247,7 @@ Partial Public Class IBFData
         Return returnedClone
     End Function
 
-    Private Function CloneCircles(ByVal l As List(Of NurbSurface)) As List(Of NurbSurface)
+    Private Function CloneNurbs(ByVal l As List(Of NurbSurface)) As List(Of NurbSurface)
         Dim returnedClone As New List(Of NurbSurface)
         For Each i In l
             returnedClone.Add(i.Clone)
@@ -275,11 +262,11 @@ Partial Public Class IBFData
     Public Sub ToDisplayData(ByRef locations As List(Of Vector3), ByRef facetList As List(Of Integer()), ByRef edgeList As List(Of Integer()), ByRef pointList As List(Of Integer))
         AddTriangleFaces(facetList, edgeList, pointList)
         AddQuadFaces(facetList, edgeList, pointList)
-        SplitPrimaryFaces(facetList, edgeList, pointList)
-        SplitSecondaryFaces(facetList, edgeList, pointList)
-        SplitTriangles(facetList, edgeList, pointList)
-        SplitTriangles2(facetList, edgeList, pointList)
-        BuildCircleIndices(locations, facetList, edgeList, pointList)
+        AddTetFaces(facetList, edgeList, pointList)
+        AddPyramidFaces(facetList, edgeList, pointList)
+        AddPrismFaces(facetList, edgeList, pointList)
+        AddHexagonalFaces(facetList, edgeList, pointList)
+        GenerateCircleData(locations, facetList, edgeList, pointList)
         GenerateCylinderData(locations, facetList, edgeList, pointList)
         GeneratePolyData(facetList, edgeList, pointList)
         GenerateNurbData(locations, facetList, edgeList, pointList)
