@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Drawing
 Imports OpenTK
 Imports OpenTK.Graphics.OpenGL
-Imports Ogtk
 Namespace BraveRia
 Partial Public Class PolyFileWriter
 #Region "methodi di lettura\scrittura"
