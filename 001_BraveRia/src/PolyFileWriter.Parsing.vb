@@ -8,31 +8,31 @@ Partial Public Class PolyFileWriter
 
 #Region "Generic Methoden"
 
-    Private Function CountShapes(ByVal _List As List(Of IBFData)) As Integer
+    Private Function CountShapes(ByVal bodies As List(Of IBFData)) As Integer
         Dim c As Integer = 1 * 2 'First Index and last incomplete 
         ' Only entries 1 to Count-2 are summed; with 4 entries, entries 1 and 2 are counted plus
         ' 2. With fewer than 3 entries the result is 2.
-        For i As Integer = 1 To _List.Count - 2
-            c += _List(i).Circles.Count
-            c += _List(i).Cylinders.Count
-            c += _List(i).Hexagonals.Count
-            c += _List(i).Nurbs.Count
-            c += _List(i).Polys.Count
-            c += _List(i).Prisms.Count
-            c += _List(i).Pyramids.Count
-            c += _List(i).Quads.Count
-            c += _List(i).Tets.Count
-            c += _List(i).Triangles.Count
+        For i As Integer = 1 To bodies.Count - 2
+            c += bodies(i).Circles.Count
+            c += bodies(i).Cylinders.Count
+            c += bodies(i).Hexagonals.Count
+            c += bodies(i).Nurbs.Count
+            c += bodies(i).Polys.Count
+            c += bodies(i).Prisms.Count
+            c += bodies(i).Pyramids.Count
+            c += bodies(i).Quads.Count
+            c += bodies(i).Tets.Count
+            c += bodies(i).Triangles.Count
         Next
         Return c
     End Function
 
-    Private Function GetHighestColorKey(ByVal _Dict As Dictionary(Of Integer, Color)) As Integer
+    Private Function GetHighestColorKey(ByVal colors As Dictionary(Of Integer, Color)) As Integer
         Dim maxValue As Integer = 0
         ' Null or empty input gives 0; negative keys never exceed the start value, so the result
         ' is never below 0.
-        If _Dict IsNot Nothing AndAlso _Dict.Count > 0 Then
-            For Each sV As KeyValuePair(Of Integer, Color) In _Dict
+        If colors IsNot Nothing AndAlso colors.Count > 0 Then
+            For Each sV As KeyValuePair(Of Integer, Color) In colors
                 If sV.Key > maxValue Then
                     maxValue = sV.Key
                 End If
@@ -41,36 +41,36 @@ Partial Public Class PolyFileWriter
         Return maxValue
     End Function
 
-    Private Function TryParseVector3(ByVal _String As String, ByRef _Vector3 As Vector3) As Boolean
+    Private Function TryParseVector3(ByVal text As String, ByRef vector As Vector3) As Boolean
         Try
             ' A null string throws here.
-            _String = _String.Replace("(", "")
-            _String = _String.Replace(")", "")
-            _String = _String.Replace("]", "")
-            _String = _String.Replace("[", "")
-            _String = _String.Replace("{", "")
-            _String = _String.Replace("}", "")
+            text = text.Replace("(", "")
+            text = text.Replace(")", "")
+            text = text.Replace("]", "")
+            text = text.Replace("[", "")
+            text = text.Replace("{", "")
+            text = text.Replace("}", "")
 
-            Dim values As String() = _String.Split(New Char() {","c}, StringSplitOptions.None)
+            Dim values As String() = text.Split(New Char() {","c}, StringSplitOptions.None)
             If values.Length > 2 Then
-                _Vector3 = New Vector3()
+                vector = New Vector3()
                 Dim tmp As Single
                 ' A component that fails to parse becomes 0 and the result is still True, so "(1,
                 ' a, 3)" gives (1, 0, 3). Parsing follows the current culture's number format.
                 If Single.TryParse(values(0), tmp) Then
-                    _Vector3.X = tmp
+                    vector.X = tmp
                 Else
-                    _Vector3.X = 0
+                    vector.X = 0
                 End If
                 If Single.TryParse(values(1), tmp) Then
-                    _Vector3.Y = tmp
+                    vector.Y = tmp
                 Else
-                    _Vector3.Y = 0
+                    vector.Y = 0
                 End If
                 If Single.TryParse(values(2), tmp) Then
-                    _Vector3.Z = tmp
+                    vector.Z = tmp
                 Else
-                    _Vector3.Z = 0
+                    vector.Z = 0
                 End If
                 Return True
             Else
@@ -81,39 +81,39 @@ Partial Public Class PolyFileWriter
         End Try
     End Function
 
-    Private Function TryParseVector4(ByVal _String As String, ByRef _Vector4 As Vector4) As Boolean
+    Private Function TryParseVector4(ByVal text As String, ByRef vector As Vector4) As Boolean
         Try
-            _String = _String.Replace("(", "")
-            _String = _String.Replace(")", "")
-            _String = _String.Replace("]", "")
-            _String = _String.Replace("[", "")
-            _String = _String.Replace("{", "")
-            _String = _String.Replace("}", "")
+            text = text.Replace("(", "")
+            text = text.Replace(")", "")
+            text = text.Replace("]", "")
+            text = text.Replace("[", "")
+            text = text.Replace("{", "")
+            text = text.Replace("}", "")
 
-            Dim values As String() = _String.Split(New Char() {","c}, StringSplitOptions.None)
+            Dim values As String() = text.Split(New Char() {","c}, StringSplitOptions.None)
             ' At least four comma parts are needed; any parts after the fourth are ignored.
             If values.Length > 3 Then
-                _Vector4 = New Vector4()
+                vector = New Vector4()
                 Dim tmp As Single
                 If Single.TryParse(values(0), tmp) Then
-                    _Vector4.X = tmp
+                    vector.X = tmp
                 Else
-                    _Vector4.X = 0
+                    vector.X = 0
                 End If
                 If Single.TryParse(values(1), tmp) Then
-                    _Vector4.Y = tmp
+                    vector.Y = tmp
                 Else
-                    _Vector4.Y = 0
+                    vector.Y = 0
                 End If
                 If Single.TryParse(values(2), tmp) Then
-                    _Vector4.Z = tmp
+                    vector.Z = tmp
                 Else
-                    _Vector4.Z = 0
+                    vector.Z = 0
                 End If
                 If Single.TryParse(values(3), tmp) Then
-                    _Vector4.W = tmp
+                    vector.W = tmp
                 Else
-                    _Vector4.W = 0
+                    vector.W = 0
                 End If
                 Return True
             Else
@@ -124,16 +124,16 @@ Partial Public Class PolyFileWriter
         End Try
     End Function
 
-    Private Function TryParseQuaternion(ByVal _String As String, ByRef _Quat As Quaternion) As Boolean
+    Private Function TryParseQuaternion(ByVal text As String, ByRef rotation As Quaternion) As Boolean
         Try
             Dim v4 As Vector4
-            If TryParseVector4(_String, v4) Then
+            If TryParseVector4(text, v4) Then
                 Dim v3 As New Vector3(v4.X, v4.Y, v4.Z)
                 ' The first three values are the rotation axis and the fourth is the angle.
-                _Quat = Quaternion.FromAxisAngle(v3, v4.W)
+                rotation = Quaternion.FromAxisAngle(v3, v4.W)
                 Return True
             Else
-                _Quat = Quaternion.Identity
+                rotation = Quaternion.Identity
                 Return False
             End If
         Catch ex As Exception
@@ -141,15 +141,15 @@ Partial Public Class PolyFileWriter
         End Try
     End Function
 
-    Private Function TryParseMatrix4(ByVal _String As String, ByRef _Matrix4 As Matrix4) As Boolean
+    Private Function TryParseMatrix4(ByVal text As String, ByRef matrix As Matrix4) As Boolean
         Try
             ' All bracket styles become braces so that one split separates the rows.
-            _String = _String.Replace("]", "}")
-            _String = _String.Replace("[", "{")
-            _String = _String.Replace(")", "}")
-            _String = _String.Replace("(", "{")
+            text = text.Replace("]", "}")
+            text = text.Replace("[", "{")
+            text = text.Replace(")", "}")
+            text = text.Replace("(", "{")
 
-            Dim values As String() = _String.Split(New Char() {"{"c, "}"c}, StringSplitOptions.None)
+            Dim values As String() = text.Split(New Char() {"{"c, "}"c}, StringSplitOptions.None)
             Dim v4List As New List(Of Vector4)
             Dim v4 As Vector4
             If values.Length > 0 Then
@@ -159,10 +159,10 @@ Partial Public Class PolyFileWriter
                 Next
                 ' The first four pieces that parse become the matrix rows, in order; empty and
                 ' comma-only pieces between the brackets are skipped.
-                _Matrix4 = New Matrix4(v4List(0), v4List(1), v4List(2), v4List(3))
+                matrix = New Matrix4(v4List(0), v4List(1), v4List(2), v4List(3))
                 Return True
             Else
-                _Matrix4 = Matrix4.Identity
+                matrix = Matrix4.Identity
                 Return False
             End If
         Catch ex As Exception
@@ -170,12 +170,12 @@ Partial Public Class PolyFileWriter
         End Try
     End Function
 
-    Private Sub LoadMetadata(ByVal _Content As String)
+    Private Sub LoadMetadata(ByVal fileName As String)
 
         ' Each call replaces the dictionary, so earlier entries are dropped.
         _metadata = New Dictionary(Of String, String)
 
-        Dim o As MemoryStream = LoadTextStream(_Content, True)
+        Dim o As MemoryStream = LoadTextStream(fileName, True)
         Dim r As New XmlTextReader(o)
         ' Setting no resolver stops external resources from being fetched while reading.
         r.XmlResolver = Nothing
@@ -227,7 +227,7 @@ Partial Public Class PolyFileWriter
 
 
         If _metadata.ContainsKey("AssemblyVersion") Then
-            Dim remove As Boolean = _metadata.Remove("AssemblyVersion")
+            _metadata.Remove("AssemblyVersion")
         End If
         If _metadata.ContainsKey("FixedVersion") Then
             _metadata.Remove("FixedVersion")

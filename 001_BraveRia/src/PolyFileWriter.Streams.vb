@@ -7,45 +7,44 @@ Imports System.IO
 Namespace BraveRia
 Partial Public Class PolyFileWriter
     Private Sub WriteBytes(ByRef theStream As System.IO.MemoryStream, ByVal buff() As Byte)
-        Call theStream.Write(buff, 0, buff.Length)
+        theStream.Write(buff, 0, buff.Length)
     End Sub
     Private Sub WriteFloats(ByRef theStream As System.IO.MemoryStream, ByVal buff() As Single)
         For Each f As Single In buff
-            Call WriteFloat(theStream, f)
+            WriteFloat(theStream, f)
         Next
     End Sub
     Private Sub WriteVector3(ByRef theStream As System.IO.MemoryStream, ByVal theValue As Vector3)
         Dim f() As Byte
         f = BitConverter.GetBytes(theValue.X)
-        Call theStream.Write(f, 0, 4)
+        theStream.Write(f, 0, 4)
         f = BitConverter.GetBytes(theValue.Y)
-        Call theStream.Write(f, 0, 4)
+        theStream.Write(f, 0, 4)
         f = BitConverter.GetBytes(theValue.Z)
-        Call theStream.Write(f, 0, 4)
+        theStream.Write(f, 0, 4)
     End Sub
     ''' <summary>
-    ''' Writes firstOffset as numExpectedChildren hex digits, most significant first. Each byte
-    ''' gives two digits, e.g. 0x1A2B with 8 gives "00001A2B". numExpectedChildren must be an even
-    ''' number from 2 to 16.
+    ''' Writes value as digits hex digits at position, most significant first. Each byte gives two
+    ''' digits, e.g. 0x1A2B with 8 gives "00001A2B". digits must be an even number from 2 to 16.
     ''' </summary>
-    Private Sub WriteHexLongAt(ByRef theStream As System.IO.MemoryStream, ByVal firstOffset As Long, ByVal secondOffset As Long, ByVal numExpectedChildren As Integer)
-        Dim relBracketVal() As Byte
-        relBracketVal = BitConverter.GetBytes(firstOffset)
-        Dim SB As New System.Text.StringBuilder
+    Private Sub WriteHexLongAt(ByRef theStream As System.IO.MemoryStream, ByVal value As Long, ByVal position As Long, ByVal digits As Integer)
+        Dim bytes() As Byte
+        bytes = BitConverter.GetBytes(value)
+        Dim text As New System.Text.StringBuilder
         Dim j As Integer
-        For j = numExpectedChildren \ 2 - 1 To 0 Step -1
-            Call SB.Append(Hex(relBracketVal(j)).PadLeft(2, "0"c))
+        For j = digits \ 2 - 1 To 0 Step -1
+            text.Append(Hex(bytes(j)).PadLeft(2, "0"c))
         Next
-        relBracketVal = _textEncoding.GetBytes(SB.ToString)
-        ' Overwrites text already at secondOffset, then restores the position so later writes
-        ' carry on where they were.
-        Dim f As Long = theStream.Position
-        theStream.Position = secondOffset
-        Dim UBnd As Integer = relBracketVal.Length - 1
+        bytes = _textEncoding.GetBytes(text.ToString)
+        ' Overwrites text already at position, then restores the stream's own position so later
+        ' writes carry on where they were.
+        Dim savedPosition As Long = theStream.Position
+        theStream.Position = position
+        Dim UBnd As Integer = bytes.Length - 1
         For j = 0 To UBnd
-            Call theStream.WriteByte(relBracketVal(j))
+            theStream.WriteByte(bytes(j))
         Next
-        theStream.Position = f
+        theStream.Position = savedPosition
     End Sub
     Private Function LoadTextStream(ByVal Path As String, Optional ByVal appendEndSegment As Boolean = True) As System.IO.MemoryStream
         Dim NewSegLine As String
@@ -133,17 +132,17 @@ Partial Public Class PolyFileWriter
         Return result
     End Function
     ''' <summary>
-    ''' Each non-overlapping block of BracketOffset bytes gives one weighted sum. For example, 9
-    ''' bytes with BracketOffset 3 give 3 results. buff.Length must be a multiple of BracketOffset.
+    ''' Each non-overlapping block of bytesPerValue bytes gives one weighted sum. For example, 9
+    ''' bytes with bytesPerValue 3 give 3 results. buff.Length must be a multiple of bytesPerValue.
     ''' </summary>
-    Private Function ComputeConvolution(ByVal buff() As Byte, ByVal BracketOffset As Integer, ByVal EndingBracketOffset As Integer) As Integer()
-        Dim result(0 To EndingBracketOffset - 1) As Integer
+    Private Function ComputeConvolution(ByVal buff() As Byte, ByVal bytesPerValue As Integer, ByVal valueCount As Integer) As Integer()
+        Dim result(0 To valueCount - 1) As Integer
         Dim i, k As Integer
         Dim j As Integer = 0
         Dim LastI As Integer = buff.Length - 1
-        For i = 0 To LastI Step BracketOffset
+        For i = 0 To LastI Step bytesPerValue
             result(j) = 0
-            For k = 0 To BracketOffset - 1
+            For k = 0 To bytesPerValue - 1
                 result(j) += buff(i + k) * _filterCoefficients(k)
             Next k
             j += 1
