@@ -12,18 +12,18 @@ Partial Public Class STL
         Dim w As New Stopwatch
         w.Start()
         Dim c As Long
-        Dim firstbuf(79) As Byte
+        Dim headerBytes(79) As Byte
         Dim data As New List(Of Vector3())
         Using fs As FileStream = OpenFileStream()
             If fs Is Nothing Then Return Nothing
             fs.Seek(0, SeekOrigin.Begin)
-            fs.Read(firstbuf, 0, 80)
+            fs.Read(headerBytes, 0, 80)
             _headerSection = ""
             Dim buf() As Byte
             Dim count As Long
-            Dim footofs As Long
+            Dim endOffset As Long
             Dim v1, v2, v3, norm As Vector3
-            For Each b As Byte In firstbuf
+            For Each b As Byte In headerBytes
                 _headerSection += Chr(b)
             Next
 
@@ -34,25 +34,25 @@ Partial Public Class STL
             count = BitConverter.ToInt32(buf, 0)
             ' A count above &HFFFFFFF is not trusted, and the file length bounds the read.
             If count > &HFFFFFFFL Then
-                footofs = fs.Length
+                endOffset = fs.Length
                 _headerInfoMatches = False
             ElseIf _binaryImport = BinaryLength.FileLength Then
-                footofs = fs.Length
+                endOffset = fs.Length
                 _headerInfoMatches = ((count * 50 + 4) = fs.Length - 80)
             ElseIf count * 50 + 4 > fs.Length - 80 OrElse _binaryImport = BinaryLength.FileLength Then
-                footofs = count * 50 + 84
+                endOffset = count * 50 + 84
                 _headerInfoMatches = False
             Else
-                footofs = count * 50 + 84
+                endOffset = count * 50 + 84
                 _headerInfoMatches = True
             End If
             ' A header-based end never passes this test. It only trims a file-length end that
             ' lands on a vertex start, so length 196 becomes 146.
-            If (footofs - 96) Mod 50 = 0 Then footofs -= 50
+            If (endOffset - 96) Mod 50 = 0 Then endOffset -= 50
             Try
                 ' c points 12 bytes into each 50-byte record, past the stored normal. Count 2
                 ' reads at 96 and 146.
-                For c = 96 To footofs Step 50
+                For c = 96 To endOffset Step 50
 
                     ReDim buf(35)
                     fs.Seek(c, SeekOrigin.Begin)

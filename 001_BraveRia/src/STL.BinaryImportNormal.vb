@@ -12,19 +12,19 @@ Partial Public Class STL
         Dim w As New Stopwatch
         w.Start()
         Dim c As Long
-        Dim firstbuf(79) As Byte
+        Dim headerBytes(79) As Byte
         Dim data As New List(Of Vector3())
         Using fs As FileStream = OpenFileStream()
             If fs Is Nothing Then Return Nothing
 
             Dim ofs As Long = fs.Seek(0, SeekOrigin.Begin)
-            Dim lastbuf As Integer = fs.Read(firstbuf, 0, 80)
+            Dim lastbuf As Integer = fs.Read(headerBytes, 0, 80)
             _headerSection = ""
             Dim buf() As Byte
             Dim count As Long
-            Dim footofs As Long
+            Dim endOffset As Long
             Dim v1, v2, v3, norm As Vector3
-            For Each b As Byte In firstbuf
+            For Each b As Byte In headerBytes
                 _headerSection += Chr(b)
             Next
 
@@ -35,26 +35,26 @@ Partial Public Class STL
             count = BitConverter.ToInt32(buf, 0)
             ' A count above &HFFFFFFF is not trusted, and the file length bounds the read.
             If count > &HFFFFFFFL Then
-                footofs = fs.Length
+                endOffset = fs.Length
                 _headerInfoMatches = False
             ElseIf _binaryImport = BinaryLength.FileLength Then
                 ' In FileLength mode the count only decides HeaderInfoMatches.
-                footofs = fs.Length
+                endOffset = fs.Length
                 _headerInfoMatches = ((count * 50 + 4) = fs.Length - 80)
             ElseIf count * 50 + 4 > fs.Length - 80 OrElse _binaryImport = BinaryLength.FileLength Then
-                footofs = count * 50 + 84
+                endOffset = count * 50 + 84
                 _headerInfoMatches = False
             Else
-                footofs = count * 50 + 84
+                endOffset = count * 50 + 84
                 _headerInfoMatches = True
             End If
-            ' footofs is the last record start. A header-based end always passes this test: count
+            ' endOffset is the last record start. A header-based end always passes this test: count
             ' 2 gives 184, trimmed to 134, so the loop reads 84 and 134 and never a record at 184.
-            If (footofs - 84) Mod 50 = 0 Then footofs -= 50
+            If (endOffset - 84) Mod 50 = 0 Then endOffset -= 50
             Try
                 ' Reads start at the record itself, so each 48-byte read covers the normal and
                 ' vertices. Step 50 skips the 2-byte attribute.
-                For c = 84 To footofs Step 50
+                For c = 84 To endOffset Step 50
                     ReDim buf(47)
 
                     ofs = fs.Seek(c, SeekOrigin.Begin)

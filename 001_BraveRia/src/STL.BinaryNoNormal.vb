@@ -12,16 +12,16 @@ Partial Public Class STL
         Dim w As New Stopwatch
         w.Start()
         Dim c As Long
-        Dim firstbuf(79) As Byte
+        Dim headerBytes(79) As Byte
         Dim data As New List(Of Vector3())
         Using fs As FileStream = OpenFileStream()
             If fs Is Nothing Then Return Nothing
-            Dim lastbuf As Integer = fs.Read(firstbuf, 0, 80)
+            Dim lastbuf As Integer = fs.Read(headerBytes, 0, 80)
             _headerSection = ""
             Dim buf() As Byte
-            Dim count, footofs As Long
+            Dim count, endOffset As Long
             Dim v1, v2, v3 As Vector3
-            For Each b As Byte In firstbuf
+            For Each b As Byte In headerBytes
                 _headerSection += Chr(b)
             Next
 
@@ -34,26 +34,26 @@ Partial Public Class STL
             count = BitConverter.ToInt32(buf, 0)
             ' A count above &HFFFFFFF is not trusted, and the file length bounds the read instead.
             If count > &HFFFFFFFL Then
-                footofs = fs.Length
+                endOffset = fs.Length
                 _headerInfoMatches = False
             ElseIf _binaryImport = BinaryLength.FileLength Then
-                footofs = fs.Length
+                endOffset = fs.Length
                 _headerInfoMatches = ((count * 50 + 4) = fs.Length - 80)
             ElseIf count * 50 + 4 > fs.Length - 80 OrElse _binaryImport = BinaryLength.FileLength Then
-                footofs = count * 50 + 84
+                endOffset = count * 50 + 84
                 _headerInfoMatches = False
             Else
-                footofs = count * 50 + 84
+                endOffset = count * 50 + 84
                 _headerInfoMatches = True
             End If
-            ' footofs is the last allowed vertex start. A header-based end never passes this test.
+            ' endOffset is the last allowed vertex start. A header-based end never passes this test.
             ' A file-length end that lands exactly on a vertex start is pulled back, so length 196
             ' becomes 146.
-            If (footofs - 96) Mod 50 = 0 Then footofs -= 50
+            If (endOffset - 96) Mod 50 = 0 Then endOffset -= 50
             Try
-                ' c is the position of a record's first vertex. Count 2 gives footofs 184, so c
+                ' c is the position of a record's first vertex. Count 2 gives endOffset 184, so c
                 ' takes 96 and 146.
-                For c = 96 To footofs Step 50
+                For c = 96 To endOffset Step 50
 
                     ' ReDim zeroes the buffer, so a short read at the end of the file leaves the
                     ' missing coordinates at zero.

@@ -7,19 +7,16 @@ Partial Public Class STL
     ''' </summary>
     Private Sub CalculateBoundingBox(ByRef li As List(Of Vector3()))
 
-        Dim w As New Stopwatch
-        w.Start()
-        Dim dd As Double
-        Dim c, fort As Integer
+        Dim c, last As Integer
         ' Runs only with LoadDataInfo CalcBoundingBox. Min and max start from their current
         ' values, an empty box on a new instance, and are never reset, so the box grows across
         ' loads.
         If _loadDataInfo = DataInfo.CalcBoundingBox Then
-            fort = 2
+            last = 2
             ' Only indexes 0 to 2 are scanned, so the normal at index 3 never affects the box.
             For Each verts As Vector3() In li
-                If verts.Length < 3 Then fort = verts.Length - 1 Else fort = 2
-                For c = 0 To fort
+                If verts.Length < 3 Then last = verts.Length - 1 Else last = 2
+                For c = 0 To last
                     If verts(c).X > _boundingBoxMax.X Then _
                         _boundingBoxMax.X = verts(c).X
                     If verts(c).Y > _boundingBoxMax.Y Then _
@@ -35,8 +32,6 @@ Partial Public Class STL
                 Next
             Next
         End If
-        w.Stop()
-        dd = w.Elapsed.TotalMilliseconds
     End Sub
 End Class
 End Namespace

@@ -7,24 +7,24 @@ Partial Public Class STL
     ''' bytes. A binary file whose header starts with "solid" is therefore treated as ASCII.
     ''' </summary>
     Private Function DetectBinary() As Boolean
-        Dim isAscii As String = "", value As Integer
+        Dim header As String = "", index As Integer
         Dim s() As String
-        Dim flips As Integer
+        Dim matches As Integer
         Try
             Using fs As FileStream = OpenFileStream()
                 ' With no stream the file is reported as binary.
                 If fs Is Nothing Then Return True
-                Dim buffer As Integer
+                Dim lastIndex As Integer
                 ' Reads indexes 0 to 5, six bytes. A shorter file is read in full, and an empty
                 ' one reads nothing and counts as binary.
                 If fs.Length > 5 Then
-                    buffer = 5
+                    lastIndex = 5
                 Else
-                    buffer = CInt(fs.Length) - 1
+                    lastIndex = CInt(fs.Length) - 1
                 End If
-                For value = 0 To buffer
+                For index = 0 To lastIndex
                     If fs.CanRead Then
-                        isAscii += Chr(fs.ReadByte())
+                        header += Chr(fs.ReadByte())
                     End If
                 Next
             End Using
@@ -32,19 +32,17 @@ Partial Public Class STL
             Throw
         End Try
         ' Because the bytes are split on line breaks and tabs, "SOLID" must lie within one piece.
-        s = isAscii.Split({vbLf, vbTab, vbCr}, StringSplitOptions.None)
+        s = header.Split({vbLf, vbTab, vbCr}, StringSplitOptions.None)
 
-        isAscii = ""
-        flips = 0
+        matches = 0
         If s.Length > 0 Then
             For Each v As String In s
                 If InStr(v.ToUpperInvariant, "SOLID") > 0 Then
-                    flips = flips + 1
+                    matches = matches + 1
                 End If
             Next
         End If
-        s = New String(7) {}
-        If flips > 0 Then
+        If matches > 0 Then
             Return False
         Else
             Return True
