@@ -264,7 +264,7 @@ Public Class Helper
                     decryptedInteger = plainval
                     couldBeDecrypted = True
                 Else
-                    decryptedInteger = CInt(0)
+                    decryptedInteger = 0
                     couldBeDecrypted = False
                 End If
 
@@ -295,7 +295,7 @@ Public Class Helper
                     decryptedLong = plainval
                     couldBeDecrypted = True
                 Else
-                    decryptedLong = CLng(0)
+                    decryptedLong = 0
                     couldBeDecrypted = False
                 End If
 
@@ -357,7 +357,7 @@ Public Class Helper
                     decryptedReal = plainval
                     couldBeDecrypted = True
                 Else
-                    decryptedReal = CDbl(0.0)
+                    decryptedReal = 0.0
                     couldBeDecrypted = False
                 End If
 
@@ -407,9 +407,7 @@ Public Class Helper
             Mid(plaintext, rnd.Next(1, 221), 1) = firstChar
         End If
 
-        Dim sought As String = Encrypt(plaintext, des)
-
-        Return sought
+        Return Encrypt(plaintext, des)
     End Function
 
     Public Shared Function Encrypt(ByVal key As String, ByVal value As Double) As String
@@ -419,8 +417,7 @@ Public Class Helper
 
         Dim plaintext As String = value.ToString.ToLowerInvariant
 
-        Dim sought As String = Encrypt(plaintext, des)
-        Return sought
+        Return Encrypt(plaintext, des)
     End Function
 
     Public Shared Function Encrypt(ByVal key As String, ByVal value As Single) As String
@@ -430,8 +427,7 @@ Public Class Helper
 
         Dim plaintext As String = value.ToString.ToLowerInvariant
 
-        Dim sought As String = Encrypt(plaintext, des)
-        Return sought
+        Return Encrypt(plaintext, des)
     End Function
 
     Public Shared Function Encrypt(ByVal key As String, ByVal value As Integer) As String
@@ -441,8 +437,7 @@ Public Class Helper
 
         Dim plaintext As String = value.ToString.ToLowerInvariant
 
-        Dim sought As String = Encrypt(plaintext, des)
-        Return sought
+        Return Encrypt(plaintext, des)
     End Function
 
     Public Shared Function Encrypt(ByVal key As String, ByVal value As Long) As String
@@ -452,8 +447,7 @@ Public Class Helper
 
         Dim plaintext As String = value.ToString.ToLowerInvariant
 
-        Dim sought As String = Encrypt(plaintext, des)
-        Return sought
+        Return Encrypt(plaintext, des)
     End Function
 
     Private Shared Function GenerateKey(ByVal aPassword As String, ByVal desired_length As Integer) As Byte()
@@ -527,7 +521,7 @@ Public Class Helper
             IndexCounter += 1
         Next ASCIIValue
 
-        Dim NumericsLength As Integer = IndexCounter - 1
+        Dim LastDigitOrLowercaseIndex As Integer = IndexCounter - 1
 
         If includeAlphaNumerics Then
             For ASCIIValue = 65 To 90
@@ -555,9 +549,9 @@ Public Class Helper
             Next ASCIIValue
         End If
 
-        Dim LengthMinusNonAlphanumeric As Integer = CInt(IndexCounter) - 1
+        Dim LastCharacterIndex As Integer = IndexCounter - 1
 
-        IndexCounter = SecureNext(0, NumericsLength)
+        IndexCounter = SecureNext(0, LastDigitOrLowercaseIndex)
 
 
         Dim stringBuilder As New StringBuilder
@@ -565,7 +559,7 @@ Public Class Helper
         stringBuilder.Append(CharacterIndexToCharacter(IndexCounter))
 
         For i As Integer = 0 To numberOfCharacters - 2
-            ASCIIValue = SecureNext(0, LengthMinusNonAlphanumeric)
+            ASCIIValue = SecureNext(0, LastCharacterIndex)
             stringBuilder.Append(CharacterIndexToCharacter(ASCIIValue))
         Next i
 
