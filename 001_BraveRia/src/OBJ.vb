@@ -501,21 +501,22 @@ Partial Public Class OBJ
         ' index walks m_PolyNormals in step with m_Polys. This relies on both lists getting one
         ' entry per face in the same order, as addIndexedPoly does.
         For Each q As Integer() In Me.m_Polys
-            Dim la As New List(Of Vector3)
-            Dim lb As List(Of Vector3)
+            Dim corners As New List(Of Vector3)
+            Dim cornerNormals As List(Of Vector3)
             For Each vertIndex As Integer In q
-                la.Add(Me.m_Locations(vertIndex))
+                corners.Add(Me.m_Locations(vertIndex))
             Next
 
-            lb = New List(Of Vector3)
+            cornerNormals = New List(Of Vector3)
             For Each normalIndex As Integer In Me.m_PolyNormals(index)
                 ' The -1 mark of a missing normal and indices past the end of m_Normals are
-                ' dropped. lb can then be shorter than la, and the remaining corners get no entry.
-                If normalIndex > -1 AndAlso m_Normals.Count > normalIndex Then lb.Add(Me.m_Normals(normalIndex))
+                ' dropped. cornerNormals can then be shorter than corners, and the remaining
+                ' corners get no entry.
+                If normalIndex > -1 AndAlso m_Normals.Count > normalIndex Then cornerNormals.Add(Me.m_Normals(normalIndex))
             Next
 
-            For i = 0 To la.Count - 1
-                If m.ContainsKey(la(i)) = False AndAlso i < lb.Count Then m.Add(la(i), lb(i))
+            For i = 0 To corners.Count - 1
+                If m.ContainsKey(corners(i)) = False AndAlso i < cornerNormals.Count Then m.Add(corners(i), cornerNormals(i))
             Next
 
             index += 1
@@ -1179,90 +1180,90 @@ Partial Public Class OBJ
 
         Dim lineData As String() = line.Split(m_lineSeparators, StringSplitOptions.RemoveEmptyEntries)
         Dim polyHere As String()
-        Dim layers, val As Integer
-        Dim lni As New List(Of Integer)
-        Dim lnt As New List(Of Integer)
-        Dim lnv As New List(Of Integer)
+        Dim corner, val As Integer
+        Dim positionIndexes As New List(Of Integer)
+        Dim textureIndexes As New List(Of Integer)
+        Dim normalIndexes As New List(Of Integer)
 
         'polys and indexes
-        For layers = 1 To lineData.Length - 1
+        For corner = 1 To lineData.Length - 1
 
             'process layer into subelements
-            polyHere = lineData(layers).Split(m_slashSeparators, StringSplitOptions.None)
+            polyHere = lineData(corner).Split(m_slashSeparators, StringSplitOptions.None)
 
             If polyHere.Length = 1 Then
 
                 'Ex: f 1 2 3  {or}  f # # # ...
                 If Integer.TryParse(polyHere(0), val) Then
-                    lni.Add(val - 1)
+                    positionIndexes.Add(val - 1)
                 End If
 
                 'has no sub-information
-                lnt.Add(-1)
-                lnv.Add(-1)
+                textureIndexes.Add(-1)
+                normalIndexes.Add(-1)
 
             ElseIf polyHere.Length = 2 Then
 
                 'Ex: f 1/1 2/2 3/3  {or}  f #/t #/t #/t ...
                 If Integer.TryParse(polyHere(0), val) Then
-                    lni.Add(val - 1)
+                    positionIndexes.Add(val - 1)
                 End If
 
                 If Integer.TryParse(polyHere(1), val) Then
-                    lnt.Add(val - 1)
+                    textureIndexes.Add(val - 1)
                 Else
-                    lnt.Add(-1)
+                    textureIndexes.Add(-1)
                 End If
 
                 'has no normal information
-                lnv.Add(-1)
+                normalIndexes.Add(-1)
 
             ElseIf polyHere.Length >= 3 Then
 
                 'Ex: f 1/1/1 2/2/2 3/3/3  {or}  f #/t/n #/t/n #/t/n ...
                 If Integer.TryParse(polyHere(0), val) Then
-                    lni.Add(val - 1)
+                    positionIndexes.Add(val - 1)
                 Else
-                    lni.Add(-1)
+                    positionIndexes.Add(-1)
                 End If
 
                 If Integer.TryParse(polyHere(1), val) Then
-                    lnt.Add(val - 1)
+                    textureIndexes.Add(val - 1)
                 Else
-                    lnt.Add(-1)
+                    textureIndexes.Add(-1)
                 End If
 
                 If Integer.TryParse(polyHere(2), val) Then
-                    lnv.Add(val - 1)
+                    normalIndexes.Add(val - 1)
                 Else
-                    lnv.Add(-1)
+                    normalIndexes.Add(-1)
                 End If
 
             End If
         Next
 
         'relative (negative) index resolution
-        For layers = 0 To lni.Count - 1
-            If lni(layers) < -1 Then
+        For corner = 0 To positionIndexes.Count - 1
+            If positionIndexes(corner) < -1 Then
                 ' A negative OBJ index counts back from the elements read so far. The value was
                 ' already lowered by one, so -1 is stored as -2. With 10 locations it resolves to
                 ' 10 - 2 + 1 = 9, the last zero-based entry. -1 stays: it marks an index that
                 ' is not there.
-                lni(layers) = m_Locations.Count + lni(layers) + 1
+                positionIndexes(corner) = m_Locations.Count + positionIndexes(corner) + 1
             End If
         Next
-        For layers = 0 To lnt.Count - 1
-            If lnt(layers) < -1 Then
-                lnt(layers) = m_Textures.Count + lnt(layers) + 1
+        For corner = 0 To textureIndexes.Count - 1
+            If textureIndexes(corner) < -1 Then
+                textureIndexes(corner) = m_Textures.Count + textureIndexes(corner) + 1
             End If
         Next
-        For layers = 0 To lnv.Count - 1
-            If lnv(layers) < -1 Then
-                lnv(layers) = m_Normals.Count + lnv(layers) + 1
+        For corner = 0 To normalIndexes.Count - 1
+            If normalIndexes(corner) < -1 Then
+                normalIndexes(corner) = m_Normals.Count + normalIndexes(corner) + 1
             End If
         Next
 
-        addPoly(lni.ToArray(), lnv.ToArray(), lnt.ToArray())
+        addPoly(positionIndexes.ToArray(), normalIndexes.ToArray(), textureIndexes.ToArray())
     End Sub
 
     ''' <summary>
@@ -1271,17 +1272,17 @@ Partial Public Class OBJ
     ''' </summary>
     Private Sub addIndexedPolyGeometry(line As String)
         Dim lineData As String() = line.Split(m_lineSeparators, StringSplitOptions.RemoveEmptyEntries)
-        Dim lni As New List(Of Integer)
+        Dim positionIndexes As New List(Of Integer)
         Dim val As Integer
-        For layers As Integer = 1 To lineData.Length - 1
-            If Integer.TryParse(lineData(layers).Split(m_slashSeparators)(0), val) Then
+        For corner As Integer = 1 To lineData.Length - 1
+            If Integer.TryParse(lineData(corner).Split(m_slashSeparators)(0), val) Then
                 ' Negative indices count back from the locations read so far, as in addIndexedPoly.
                 val -= 1
                 If val < 0 Then val = m_Locations.Count + val + 1
-                lni.Add(val)
+                positionIndexes.Add(val)
             End If
         Next
-        addPoly(lni.ToArray(), New Integer() {}, New Integer() {})
+        addPoly(positionIndexes.ToArray(), New Integer() {}, New Integer() {})
     End Sub
 
     Private Sub addPoly(positions As Integer(), normals As Integer(), textures As Integer())
