@@ -2,7 +2,7 @@ Namespace Ogtk3D
 Partial Public Class OpenTKUserControl
     Inherits System.Windows.Forms.UserControl
 
-#Region "Picking"
+#Region "Edge meshes"
     ''' <summary>
     ''' Builds a line list of crease and boundary edges for outlines. Each edge adds two vertices
     ''' and two indices.

@@ -7,26 +7,6 @@ Namespace Ogtk3D
     Partial Public Class OpenTKUserControl
         Inherits UserControl
 
-#Region "Fields (highlights)"
-
-#End Region
-
-#Region "Fields (vertex and geometry data)"
-
-        ' Data
-
-        ' GL buffer handles
-
-#End Region
-
-#Region "Fields (Selection)"
-
-#End Region
-
-#Region "Fields (render state machine)"
-
-#End Region
-
 #Region "Event handlers"
 
         Private Sub RaiseKeyUp(ByVal sender As Object, ByVal e As KeyEventArgs)

@@ -6,23 +6,6 @@ Namespace Ogtk3D
 Partial Public Class OpenTKUserControl
     Inherits System.Windows.Forms.UserControl
 
-#Region "--- Declarations ---"
-
-#End Region 'Declarations
-
-#Region "--- Options ---"
-
-#End Region 'Options
-
-
-#Region "--- Shader Program Frag ,Vert ---"
-
-#Region "Location numbers"
-
-#End Region 'Location numbers
-
-#End Region '--- Shader Program Frag ,Vert ---
-
 #Region "glbAuto"
     Private Sub InitializeDefaults()
         SetBackgroundColors(Color.Gray, Color.White)

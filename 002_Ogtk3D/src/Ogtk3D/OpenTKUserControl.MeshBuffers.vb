@@ -4,13 +4,6 @@ Namespace Ogtk3D
 Partial Public Class OpenTKUserControl
     Inherits UserControl
 
-#Region "Variables declaration"
-
-#Region "Buffers control"
-#End Region
-
-#End Region
-
 #Region "Public methods"
 
 
