@@ -23,8 +23,8 @@ Namespace Bootstrap
         Private Shared ReadOnly _flateOut As MemoryStream = New MemoryStream(0)
 
 
-        Private Shared Function _GetModuleName(ByVal HandSlayer As System.Reflection.Assembly) As String
-            Dim moduleName As String = HandSlayer.FullName
+        Private Shared Function _GetModuleName(ByVal assembly As System.Reflection.Assembly) As String
+            Dim moduleName As String = assembly.FullName
             Dim i As Integer = moduleName.IndexOf(","c)
 
             If (i >= 0) Then
@@ -41,9 +41,9 @@ Namespace Bootstrap
         ''' the array is reversed: "0123456789abcdef" gives 01 23 45 67 89 AB CD EF. Returns Nothing
         ''' when the token is "null" or parsing fails.
         ''' </summary>
-        Private Shared Function _GetKey(ByVal HandSlayer As System.Reflection.Assembly) As Byte()
+        Private Shared Function _GetKey(ByVal assembly As System.Reflection.Assembly) As Byte()
             Try
-                Dim fulln As String = HandSlayer.FullName
+                Dim fulln As String = assembly.FullName
                 Dim i As Integer = fulln.IndexOf("PublicKeyToken=")
 
                 If (i < 0) Then

@@ -71,7 +71,7 @@ Namespace Ogtk3D
                     _logFolderLocation = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & AppLogStrings.LogAppDataFolderName
                     My.Computer.FileSystem.CreateDirectory(_logFolderLocation)
                 Catch ex1 As Exception
-                    _logFolderLocation = AppLogStrings.ShellErrorOneDataDir
+                    _logFolderLocation = AppLogStrings.TempFolder
                 End Try
             End Try
 

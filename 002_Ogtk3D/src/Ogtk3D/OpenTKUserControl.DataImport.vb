@@ -237,7 +237,7 @@ Partial Public Class OpenTKUserControl
         ' BufferInitialized for the marker at slot 0. Example: 2 facets, 1 edge, no points, no
         ' grid gives 6 + 2 + 1 = 9. Each facet entry must hold exactly three indices and each edge
         ' entry two, or the loops below write past the arrays.
-        Dim totalSize = facetIndexData.Count * 3 + FacetCount2 * 3 + edgeIndexData.Count * 2 + EdgeCount2 * 2 + pointIndexData.Count + PointCount2 + BufferInitialized
+        Dim totalSize = facetIndexData.Count * 3 + FacetBufferSize * 3 + edgeIndexData.Count * 2 + EdgeBufferSize * 2 + pointIndexData.Count + PointBufferSize + BufferInitialized
         ' A VB bound, not a length: both arrays get totalSize + 1 elements.
         Dim pColRelInd(totalSize) As Integer
         Dim vertexDataArray(totalSize) As Vertex
@@ -278,8 +278,8 @@ Partial Public Class OpenTKUserControl
         ' FlattenVertexNormals read this many vertices.
         FacetCount = iCtr - ColorLoopStart
 
-        If FacetCount2 > 0 Then
-            Call FillGridVertices(vertexDataArray, pColRelInd, iCtr, facetNormalRelativeIndex, FacetCount2, 3)
+        If FacetBufferSize > 0 Then
+            Call FillGridVertices(vertexDataArray, pColRelInd, iCtr, facetNormalRelativeIndex, FacetBufferSize, 3)
         End If
         '-------------------------------------------------------------------------
 
@@ -304,8 +304,8 @@ Partial Public Class OpenTKUserControl
         EdgeEndIndex = iCtr
         EdgeCount = iCtr - EdgeStart
 
-        If EdgeCount2 > 0 Then
-            Call FillGridVertices(vertexDataArray, pColRelInd, iCtr, facetNormalRelativeIndex, EdgeCount2, 2)
+        If EdgeBufferSize > 0 Then
+            Call FillGridVertices(vertexDataArray, pColRelInd, iCtr, facetNormalRelativeIndex, EdgeBufferSize, 2)
         End If
         '-------------------------------------------------------------------------
 
@@ -326,8 +326,8 @@ Partial Public Class OpenTKUserControl
         TriangleEndIndex = iCtr
         PointCount = iCtr - PointStart
 
-        If PointCount2 > 0 Then
-            Call FillGridVertices(vertexDataArray, pColRelInd, iCtr, facetNormalRelativeIndex, PointCount2, 1)
+        If PointBufferSize > 0 Then
+            Call FillGridVertices(vertexDataArray, pColRelInd, iCtr, facetNormalRelativeIndex, PointBufferSize, 1)
         End If
         '-------------------------------------------------------------------------
 
@@ -410,8 +410,8 @@ Partial Public Class OpenTKUserControl
                     If drawFacets Then
                         Call AppendFlatPolygons(data, vertexBuffer, indexBuffer, dataCount, numberCount, fColor)
                     End If
-                    If FacetCount2 > 0 Then
-                        Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, FacetCount2, 3)
+                    If FacetBufferSize > 0 Then
+                        Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, FacetBufferSize, 3)
                     End If
                     '#######################################################
 
@@ -435,8 +435,8 @@ Partial Public Class OpenTKUserControl
                             Call BuildCreaseEdgeMesh(data, vertexBuffer, indexBuffer, dataCount, numberCount, eColor, CType((featureAngleInDeg / 180.0F) * Math.PI, Single))
                         End If
                     End If
-                    If EdgeCount2 > 0 Then
-                        Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, EdgeCount2, 2)
+                    If EdgeBufferSize > 0 Then
+                        Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, EdgeBufferSize, 2)
                     End If
                     '#######################################################
 
@@ -450,8 +450,8 @@ Partial Public Class OpenTKUserControl
                     If drawPoints Then
                         Call BuildTriangleBuffers(data, vertexBuffer, indexBuffer, dataCount, numberCount, pColor)
                     End If
-                    If PointCount2 > 0 Then
-                        Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, PointCount2, 1)
+                    If PointBufferSize > 0 Then
+                        Call AppendGridVertices(vertexBuffer, indexBuffer, dataCount, numberCount, PointBufferSize, 1)
                     End If
                     '#######################################################
                     LastFacetIndex = numberCount

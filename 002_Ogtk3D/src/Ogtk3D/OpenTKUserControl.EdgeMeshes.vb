@@ -441,10 +441,10 @@ Partial Public Class OpenTKUserControl
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Dim GraphicsContextFlags2 As OpenTK.Graphics.GraphicsContextFlags = OpenTK.Graphics.GraphicsContextFlags.ForwardCompatible
-        Dim ColorFormat2 As New OpenTK.Graphics.ColorFormat(32)
-        Dim GraphicsMode2 As New OpenTK.Graphics.GraphicsMode(ColorFormat2, 24)
-        Me.OpenGlView = New OpenTK.GLControl(GraphicsMode2, 3, 3, GraphicsContextFlags2)
+        Dim flags As OpenTK.Graphics.GraphicsContextFlags = OpenTK.Graphics.GraphicsContextFlags.ForwardCompatible
+        Dim colorFormat As New OpenTK.Graphics.ColorFormat(32)
+        Dim mode As New OpenTK.Graphics.GraphicsMode(colorFormat, 24)
+        Me.OpenGlView = New OpenTK.GLControl(mode, 3, 3, flags)
         Me.SuspendLayout()
         '
         'OpenGlView

@@ -167,30 +167,30 @@ Partial Public Class OpenTKUserControl
     <Description("Gets or Sets the buffer size to be pre-allocated for new faces"), Category("Buffers")> _
     Public Property NewFacetBufferSize() As Integer
         Get
-            Return FacetCount2
+            Return FacetBufferSize
         End Get
         Set(ByVal value As Integer)
-            FacetCount2 = value
+            FacetBufferSize = value
         End Set
     End Property
 
     <Category("Buffers"), Description("Gets or Sets the buffer size to be pre-allocated for new edges")> _
     Public Property NewEdgeBufferSize() As Integer
         Get
-            Return EdgeCount2
+            Return EdgeBufferSize
         End Get
         Set(ByVal value As Integer)
-            EdgeCount2 = value
+            EdgeBufferSize = value
         End Set
     End Property
 
     <Description("Gets or Sets the buffer size to be pre-allocated for new points"), Category("Buffers")> _
     Public Property NewPointBufferSize() As Integer
         Get
-            Return PointCount2
+            Return PointBufferSize
         End Get
         Set(ByVal value As Integer)
-            PointCount2 = value
+            PointBufferSize = value
         End Set
     End Property
 

@@ -140,24 +140,24 @@ Partial Public Class OpenTKUserControl
             FacetCount = 0
             FacetStartIndex = i
 
-            If FacetCount2 > 0 Then
-                AppendGridVertices(vertices, indices, i, vertexIndex, FacetCount2, 3)
+            If FacetBufferSize > 0 Then
+                AppendGridVertices(vertices, indices, i, vertexIndex, FacetBufferSize, 3)
             End If
 
             EdgeStart = vertices.Count
             EdgeCount = 0
             EdgeEndIndex = i
 
-            If EdgeCount2 > 0 Then
-                AppendGridVertices(vertices, indices, i, vertexIndex, EdgeCount2, 2)
+            If EdgeBufferSize > 0 Then
+                AppendGridVertices(vertices, indices, i, vertexIndex, EdgeBufferSize, 2)
             End If
 
             PointStart = vertices.Count
             PointCount = 0
             TriangleEndIndex = i
 
-            If PointCount2 > 0 Then
-                AppendGridVertices(vertices, indices, i, vertexIndex, PointCount2, 1)
+            If PointBufferSize > 0 Then
+                AppendGridVertices(vertices, indices, i, vertexIndex, PointBufferSize, 1)
 
             End If
 
@@ -239,8 +239,8 @@ Partial Public Class OpenTKUserControl
         ' Only the first two entries are used. Vertices are appended only when TryRegisterEdge
         ' returns True, and each edge gets its own two vertices, with none shared.
         Dim newLine() As Vector3 = OrderEndpoints(New Vector3() {vertices(0), vertices(1)})
-        Dim exists As Boolean = TryRegisterEdge(segments, newLine(0), newLine(1))
-        If exists = True Then
+        Dim isNew As Boolean = TryRegisterEdge(segments, newLine(0), newLine(1))
+        If isNew = True Then
             indices.Add(vertexIndex)
             indices.Add(vertexIndex + 1)
             AddVertex(container, itemColor, newLine(0), normal, vertexIndex, indice)
@@ -251,7 +251,7 @@ Partial Public Class OpenTKUserControl
             indice += 1
         End If
 
-        Return exists
+        Return isNew
     End Function
 
     Private Sub BuildEdgeBuffers(ByRef vertices As Vector3()(), ByRef container As Dictionary(Of Integer, Vertex), ByRef indices As List(Of Integer), ByRef vertexIndex As Integer, ByRef indice As Integer, ByRef itemColor As Color)

@@ -322,8 +322,8 @@ Partial Public Class OpenTKUserControl
             ' Each shape is drawn flat in a colour that encodes its index. ToColorIndexBytes and
             ' DecodeColorIndex must stay inverses, and no index may encode to white, which marks
             ' the background.
-            Dim ug As Byte() = ToColorIndexBytes(shpIdx)
-            GL.Color3(ug(0), ug(1), ug(2))
+            Dim colorIndex As Byte() = ToColorIndexBytes(shpIdx)
+            GL.Color3(colorIndex(0), colorIndex(1), colorIndex(2))
 
             Dim mesh As Collections.ObjectModel.Collection(Of Vector3()) = shapes(shpIdx).GetTris
             For Each msh As Vector3() In mesh

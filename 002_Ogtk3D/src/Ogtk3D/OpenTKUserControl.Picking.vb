@@ -82,22 +82,22 @@ Namespace Ogtk3D
                         _currentIntersect = New Intersect()
                         Return
                     End If
-                    Dim priitemid = DecodeColorIndex(current)
-                    Dim pntindex(2) As Integer
+                    Dim itemIndex = DecodeColorIndex(current)
+                    Dim pointIndexes(2) As Integer
                     Dim points(2) As Vector3
 
                     ' Indices below LastFacetIndex live in the GPU vertex buffer; the others are
                     ' looked up in the point, line and triangle dictionaries.
-                    If priitemid < LastFacetIndex Then
-                        FillPrimitiveFromBuffer(priitemid, points, pntindex)
+                    If itemIndex < LastFacetIndex Then
+                        FillPrimitiveFromBuffer(itemIndex, points, pointIndexes)
                     Else
-                        FillPrimitiveFromCache(priitemid, points, pntindex)
+                        FillPrimitiveFromCache(itemIndex, points, pointIndexes)
                     End If
 
                     Dim pickRay As Ray = ScreenPointToRay(_lastMousePosition)
                     ' Stores the hit with its vertices, indices, the ray through the mouse and the
                     ' colour that was read.
-                    _currentIntersect = New Intersect(points, pntindex, priitemid, pickRay, _lastMousePosition, Color.FromArgb(255, current(0), current(1), current(2)))
+                    _currentIntersect = New Intersect(points, pointIndexes, itemIndex, pickRay, _lastMousePosition, Color.FromArgb(255, current(0), current(1), current(2)))
                 End If
             End If
         End Sub

@@ -357,8 +357,8 @@ Public ReadOnly Property GraphicsProperties() As Dictionary(Of String, String)
         Get
             ' The order is top left, top right, bottom right, bottom left (clockwise from the top
             ' left), which is not the parameter order of SetBackgroundColors.
-            Dim luPassListColors() As Color = {QuadColor1, QuadColor4, QuadColor3, QuadColor2}
-            Return New ReadOnlyCollection(Of Color)(luPassListColors)
+            Dim colors() As Color = {QuadColor1, QuadColor4, QuadColor3, QuadColor2}
+            Return New ReadOnlyCollection(Of Color)(colors)
         End Get
     End Property
 
@@ -717,13 +717,13 @@ Public Property LightPosition() As Vector3
             ' deferred, and the getter reports None until GL is ready.
             If Not _glReady Then Exit Property
             If Me.IsInDesignMode Then Exit Property
-            Dim oOldValue As Enums.CullMode = _cullMode
+            Dim oldValue As Enums.CullMode = _cullMode
             _cullMode = value
 
             'Don’t enable face culling for transparent objects, and when using a Blend Func that depends on the stencil buffer. 
             'Otherwise, you’re likely to get unexpected results.
 
-            If _cullMode <> oOldValue AndAlso _glReady Then
+            If _cullMode <> oldValue AndAlso _glReady Then
                 ' This is reached only when the mode differs from the stored one, so setting the
                 ' same mode again issues no GL call. These calls act on the GL context current on
                 ' the calling thread.

@@ -64,14 +64,14 @@ Partial Public Class OpenTKUserControl
 
         ' The index buffer is addressed BufferInitialized entries lower than the vertex buffer for
         ' the same slot, so both offsets must keep this shift.
-        Dim modifiedVBO_IBO_DataSpaceRangeOffsets = ReadIndexBuffer(FacetStartIndex - BufferInitialized, 3)
+        Dim oldIndexes = ReadIndexBuffer(FacetStartIndex - BufferInitialized, 3)
         Dim modifiedVertices = ReadVertexBuffer(FacetStartIndex, 3)
 
         ' The slot's current contents are recorded in the history before they are overwritten,
         ' keyed by the number held in the zeroth vertex's ColorIndex bytes. Moving the write above
         ' this would record the new data instead of the old.
-        Dim zerothAssoc = DecodeColorIndex(New Byte() {modifiedVertices(0).ColorIndexR, modifiedVertices(0).ColorIndexG, modifiedVertices(0).ColorIndexB})
-        _history.Addition(zerothAssoc, 3, modifiedVertices, modifiedVBO_IBO_DataSpaceRangeOffsets)
+        Dim itemId = DecodeColorIndex(New Byte() {modifiedVertices(0).ColorIndexR, modifiedVertices(0).ColorIndexG, modifiedVertices(0).ColorIndexB})
+        _history.Addition(itemId, 3, modifiedVertices, oldIndexes)
 
         ' Only position, normal and the ARGB colour are copied. The slot's ColorIndex bytes stay
         ' as read from the buffer, and vertices past the third are ignored.
@@ -142,11 +142,11 @@ Partial Public Class OpenTKUserControl
         ' remain before it.
         If (PointCount > 0) AndAlso (EdgeEndIndex > PointStart - 2) Then Exit Sub
 
-        Dim modifiedVBO_IBO_DataSpaceRangeOffsets = ReadIndexBuffer(EdgeEndIndex - BufferInitialized, 2)
+        Dim oldIndexes = ReadIndexBuffer(EdgeEndIndex - BufferInitialized, 2)
         Dim modifiedVertices = ReadVertexBuffer(EdgeEndIndex, 2)
 
-        Dim zerothAssoc = DecodeColorIndex(New Byte() {modifiedVertices(0).ColorIndexR, modifiedVertices(0).ColorIndexG, modifiedVertices(0).ColorIndexB})
-        _history.Addition(zerothAssoc, 2, modifiedVertices, modifiedVBO_IBO_DataSpaceRangeOffsets)
+        Dim itemId = DecodeColorIndex(New Byte() {modifiedVertices(0).ColorIndexR, modifiedVertices(0).ColorIndexG, modifiedVertices(0).ColorIndexB})
+        _history.Addition(itemId, 2, modifiedVertices, oldIndexes)
 
         For index = 0 To 1
             modifiedVertices(index).Position = vertices(index).Position
@@ -197,12 +197,11 @@ Partial Public Class OpenTKUserControl
     Public Sub AddStaticPoint(vert As Vertex)
 
         ' Point slots are taken at TriangleEndIndex, and PointCount counts one slot per point.
-        Dim modifiedVBO_IBO_DataSpaceRangeOffsets = ReadIndexBuffer(TriangleEndIndex - BufferInitialized, 1)
+        Dim oldIndexes = ReadIndexBuffer(TriangleEndIndex - BufferInitialized, 1)
         Dim modifiedVertices = ReadVertexBuffer(TriangleEndIndex, 1)
 
-        Dim zerothAssoc = DecodeColorIndex(New Byte() {modifiedVertices(0).ColorIndexR, modifiedVertices(0).ColorIndexG, modifiedVertices(0).ColorIndexB})
-        Dim zerothAssocIndex As Integer = GetTriangleIndex(zerothAssoc)
-        _history.Addition(zerothAssoc, 1, modifiedVertices, modifiedVBO_IBO_DataSpaceRangeOffsets)
+        Dim itemId = DecodeColorIndex(New Byte() {modifiedVertices(0).ColorIndexR, modifiedVertices(0).ColorIndexG, modifiedVertices(0).ColorIndexB})
+        _history.Addition(itemId, 1, modifiedVertices, oldIndexes)
 
         modifiedVertices(0).Position = vert.Position
         modifiedVertices(0).Normal = vert.Normal
@@ -548,14 +547,14 @@ Partial Public Class OpenTKUserControl
 
     Private Sub RenderFrame()
         If _glReady Then
-            Dim hvw As Single = OpenGlView.Width
-            Dim hvh As Single = OpenGlView.Height
+            Dim viewWidth As Single = OpenGlView.Width
+            Dim viewHeight As Single = OpenGlView.Height
             ' The ortho box is centred on the view with top negative. An 800-pixel-wide view spans
             ' -400 to 400.
-            Dim top As Single = -hvh / 2.0F
-            Dim left As Single = -hvw / 2.0F
-            Dim bottom As Single = hvh / 2.0F
-            Dim right As Single = hvw / 2.0F
+            Dim top As Single = -viewHeight / 2.0F
+            Dim left As Single = -viewWidth / 2.0F
+            Dim bottom As Single = viewHeight / 2.0F
+            Dim right As Single = viewWidth / 2.0F
             ' The quad sits 0.01 inside the far plane so it stays behind all scene geometry
             ' without being clipped.
             Dim farClipBorder As Single = -_camera.FarPlane + 0.01F

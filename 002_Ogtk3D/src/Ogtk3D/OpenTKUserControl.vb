@@ -97,9 +97,9 @@ Partial Public Class OpenTKUserControl
     Private FacetCount As Integer = 0
     Private EdgeCount As Integer = 0
     Private PointCount As Integer = 0
-    Private FacetCount2 As Integer = 1000
-    Private EdgeCount2 As Integer = 1000
-    Private PointCount2 As Integer = 1000
+    Private FacetBufferSize As Integer = 1000
+    Private EdgeBufferSize As Integer = 1000
+    Private PointBufferSize As Integer = 1000
     Private FacetStartIndex As Integer
     Private EdgeEndIndex As Integer
     Private TriangleEndIndex As Integer

@@ -42,7 +42,7 @@ Public Class frmNag
         ' Rounds 3 minus the elapsed seconds, so ticks at 1 s and 2 s show 2 and 1. The tick at
         ' about 3 s passes 2.5 and enables the button.
         Dim STime As Integer = CInt(Math.Round(3 - stpw.Elapsed.TotalSeconds))
-        Me.btnCloseNag.Text = AppLogStrings.WaitNag & STime.ToString() & AppLogStrings.SecNog
+        Me.btnCloseNag.Text = AppLogStrings.WaitNag & STime.ToString() & AppLogStrings.SecondsNag
 
         If stpw.Elapsed.TotalSeconds >= 2.5 Then
 
