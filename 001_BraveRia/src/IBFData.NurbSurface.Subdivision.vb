@@ -252,36 +252,6 @@ Partial Public Class IBFData
             aCurves = geometrydiv
         End Sub
 
-        ''' <summary>
-        ''' Records an undirected edge once: the endpoints are ordered smaller first, so (a, b) and
-        ''' (b, a) share one entry. The Boolean is always True; the presence of the key is the
-        ''' record.
-        ''' </summary>
-        Private Sub MarkEdge(ByRef triangles As Dictionary(Of Integer, Dictionary(Of Integer, Boolean)), ByVal p1 As Integer, ByVal p2 As Integer)
-
-            Dim p1local, p2local As Integer
-            If p1 < p2 Then
-                p1local = p1
-                p2local = p2
-            Else
-                p1local = p2
-                p2local = p1
-            End If
-
-            If triangles.ContainsKey(p1local) Then
-                If triangles(p1local).ContainsKey(p2local) Then
-                    ' Marking an existing edge again leaves the entry count unchanged.
-                    triangles(p1local)(p2local) = True
-                Else
-                    triangles(p1local).Add(p2local, True)
-                End If
-            Else
-                Dim newPart As Dictionary(Of Integer, Boolean) = New Dictionary(Of Integer, Boolean)
-                newPart.Add(p2local, True)
-                triangles.Add(p1local, newPart)
-            End If
-        End Sub
-
     End Class
 
 End Class
