@@ -24,8 +24,9 @@ Partial Public Class PolyFileWriter
         theStream.Write(f, 0, 4)
     End Sub
     ''' <summary>
-    ''' Writes value as digits hex digits at position, most significant first. Each byte gives two
-    ''' digits, e.g. 0x1A2B with 8 gives "00001A2B". digits must be an even number from 2 to 16.
+    ''' Writes value at position as a run of hex digits, most significant first. Each byte gives
+    ''' two digits, e.g. 0x1A2B with 8 digits gives "00001A2B". digits must be an even number from 2
+    ''' to 16.
     ''' </summary>
     Private Sub WriteHexLongAt(ByRef theStream As System.IO.MemoryStream, ByVal value As Long, ByVal position As Long, ByVal digits As Integer)
         Dim bytes() As Byte
